@@ -68,6 +68,8 @@ Public Class CAutoPrint
     Private m_printPDF As Object
     Private m_savedRegistryKey As Integer
     Private m_langStrings As Dictionary(Of String, String)
+    ' One session for every instance: CheckFolders checks the folders through a New CAutoPrint.
+    Private Shared m_rdoSession As Redemption.RDOSession
 
     Private Sub Class_Terminate_Renamed()
     End Sub
@@ -759,7 +761,7 @@ errHandler:
             With _ProcessPrint
                 ' PrintPDF picks between the PDF file path in PrintFileName and the RDO mail item.
                 If (.ProcessInfo.PrintPDF) Then
-                    .PrintPDF()
+                    .ProcessInfo.success = .PrintPDF()
                 Else
                     .PrintItem()
                 End If

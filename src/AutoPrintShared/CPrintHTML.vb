@@ -122,7 +122,7 @@ Public Class CPrintHTML
             If appWORD.Documents.Count = 0 Then
                 'Quit and clear memory associated with the wrdApp
                 appWORD.Quit(False)
-                Marshal.ReleaseComObject(appWORD)
+                CYSUtil.YSUtil_DestroyComObject(appWORD)
             End If
         End If
         wrdDoc = Nothing

@@ -883,7 +883,7 @@ L0:
 
             powerpointDoc.Saved = True
             powerpointDoc.Close()
-            Marshal.ReleaseComObject(powerpointDoc)
+            YSUtil_DestroyComObject(powerpointDoc)
             powerpointDoc = Nothing
 
         End If
@@ -1188,6 +1188,77 @@ L0:     YSUtil_MsgBox("Error occurred at line " & lc_where & ". Reason: " & Err.
 
         Return True
 
+    End Function
+
+    Private Function PrintDOC(ByVal strPath As String, ByVal email As Boolean, ByVal mailboxOwnerName As String) As Boolean
+        On Error GoTo L0
+        Dim lc_where As Integer = 2
+        Dim wrdDoc As Word.Document
+        Dim wrdRange As Word.WdPrintOutRange = Word.WdPrintOutRange.wdPrintAllDocument
+        PrintDOC = False
+        WriteToLog("PrintDOC", "Preparing to print " & strPath)
+
+        If m_myWordApp Is Nothing Then
+            OpenWord()
+        End If
+
+        lc_where = 4
+        'The e-mail has page and printer settings of its own
+        Dim thePrinterSetting As New CPrinterSettings
+        Dim myPageSettings As Printing.PageSettings = thePrinterSetting.FetchPageSettings(email)
+        Dim myPrinterSettings As Printing.PrinterSettings = thePrinterSetting.FetchPrinterSettings(email)
+        thePrinterSetting = Nothing
+
+        lc_where = 6
+        'Sets Word's printer without changing the Windows default printer
+        m_myWordApp.WordBasic.FilePrintSetup(Printer:=myPrinterSettings.PrinterName, DoNotSetAsSysDefault:=1)
+
+        lc_where = 8
+        wrdDoc = m_myWordApp.Documents.OpenNoRepairDialog(strPath, False, True, False, Visible:=True)
+        If wrdDoc IsNot Nothing Then
+            If email Then
+                lc_where = 10
+                PrependAccountName(mailboxOwnerName, wrdDoc)
+                AddBasicPageNumbers(wrdDoc)
+            End If
+
+            lc_where = 12
+            ChangeMargins(wrdDoc, myPageSettings)
+            If myPageSettings.Landscape Then
+                wrdDoc.PageSetup.Orientation = Word.WdOrientation.wdOrientLandscape
+            Else
+                wrdDoc.PageSetup.Orientation = Word.WdOrientation.wdOrientPortrait
+            End If
+
+            lc_where = 14
+            If myPrinterSettings.PrintRange = PrintRange.SomePages Then
+                wrdRange = Word.WdPrintOutRange.wdPrintRangeOfPages
+            ElseIf myPrinterSettings.PrintRange = PrintRange.CurrentPage Then
+                wrdRange = Word.WdPrintOutRange.wdPrintCurrentPage
+            ElseIf myPrinterSettings.PrintRange = PrintRange.Selection Then
+                wrdRange = Word.WdPrintOutRange.wdPrintSelection
+            End If
+            Dim sPageRange As String = myPrinterSettings.FromPage & "-" & myPrinterSettings.ToPage
+            wrdDoc.PrintOut(Background:=True, Range:=wrdRange, Copies:=myPrinterSettings.Copies, Pages:=sPageRange, Collate:=myPrinterSettings.Collate, ActivePrinterMacGX:=myPrinterSettings.Duplex)
+            PrintDOC = True
+            WriteToLog("PrintDOC", "Successfully printed " & strPath)
+
+            lc_where = 16
+            wrdDoc.Close(False)
+            wrdDoc = Nothing
+        End If
+
+        lc_where = 18
+        CloseWord()    'Puts back the user's Word options
+        Exit Function
+
+L0:     'Error
+        YSUtil_MsgBox("Error occurred at line " & lc_where & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrint.PrintDOC")
+    End Function
+
+    Private Function GetUniqueXMLFileName() As String
+        'Each PrinterRequest file gets a name of its own, so no request overwrites an earlier one
+        Return "PrinterRequest-" & Guid.NewGuid().ToString("N") & ".xml"
     End Function
 
     Private Function OpenWord() As Boolean
@@ -1636,7 +1707,7 @@ L0:     'Error
 
                 lc_where = 8
                 Dim myNewFileName As String
-                myNewFileName = SaveHTMLAsPDF(m_myWordApp, strPath)
+                myNewFileName = SaveDOCAsPDF(m_myWordApp, strPath)
 
                 WriteToLog("PrintHTML", "myNewFileName: " & myNewFileName)
 

@@ -145,6 +145,8 @@ Error_Handler:
         ' Only OK writes the file. Cancel leaves any saved settings as they were.
         If result = Windows.Forms.DialogResult.OK Then
             printerSettings.PrintFileName = "abc.txt"
+            ' Mono leaves Duplex at 0, which is no member of Duplex and which XmlSerializer refuses to write.
+            If Not [Enum].IsDefined(GetType(Duplex), printerSettings.Duplex) Then printerSettings.Duplex = Duplex.Default
             Dim sw As New StreamWriter(myPageSettingsFile)
             Dim myserializeobject As New System.Xml.Serialization.XmlSerializer(pageSettings.GetType)
             myserializeobject.Serialize(sw, pageSettings)
@@ -228,6 +230,8 @@ Error_Handler:
                 sw = New StreamWriter(myPageSettingsFile, blnAppend)
             End If
             printerSettings.PrintFileName = "abc.txt"
+            ' Mono leaves Duplex at 0, which is no member of Duplex and which XmlSerializer refuses to write.
+            If Not [Enum].IsDefined(GetType(Duplex), printerSettings.Duplex) Then printerSettings.Duplex = Duplex.Default
             Dim myserializeobject As New System.Xml.Serialization.XmlSerializer(pageSettings.GetType)
             myserializeobject.Serialize(sw, pageSettings)
             sw.Flush()

@@ -3,4 +3,13 @@ Namespace Microsoft.Office.Core
     Public Enum MsoAppLanguageID
         msoLanguageIDExeMode = 4
     End Enum
+
+    Public Enum MsoAutomationSecurity
+        msoAutomationSecurityLow = 1
+        msoAutomationSecurityForceDisable = 3
+    End Enum
+
+    Public Enum MsoLineStyle
+        msoLineSingle = 1
+    End Enum
 End Namespace
