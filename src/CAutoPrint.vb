@@ -551,9 +551,9 @@ errHandler:
         If R = 0 Then
             t = 8
             [long] = oReg.GetLong("Print Attachments", 0)
-            ' A new value is written only when the current "Print Attachments" value is nonzero.
+            ' A new value is written only when it differs from the current "Print Attachments" value.
             ' The old value is returned, or 0 when the key cannot be opened.
-            If [long] Then
+            If [long] <> newValue Then
                 t = 10
                 R = oReg.PutLong("Print Attachments", newValue)
             End If

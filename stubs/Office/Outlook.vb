@@ -223,7 +223,7 @@ Namespace Microsoft.Office.Interop.Outlook
         Public Property Parent As MAPIFolder
         Public Property Saved As Boolean
         Public Property UnRead As Boolean = True
-        Public Property Categories As String
+        Public Property Categories As String = ""
         Public Property ReceivedTime As Date = Date.Now
         Public ReadOnly Property Attachments As New Attachments()
         Public ReadOnly Property PropertyAccessor As New PropertyAccessor()
