@@ -64,12 +64,6 @@ Namespace Microsoft.Office.Interop.Outlook
             End Get
         End Property
 
-        Public ReadOnly Property CurrentUserName As String
-            Get
-                Return Environment.UserName
-            End Get
-        End Property
-
         Public Function GetItemFromID(ByVal EntryIDItem As String, Optional ByVal EntryIDStore As Object = Nothing) As Object
             Dim found As OutlookItem = Store.FindItem(EntryIDItem)
             If found Is Nothing Then Throw New COMException("The item could not be found: " & EntryIDItem)
@@ -81,10 +75,6 @@ Namespace Microsoft.Office.Interop.Outlook
                 If f.EntryID = EntryIDFolder AndAlso (EntryIDStore Is Nothing OrElse CStr(EntryIDStore) = f.StoreID) Then Return f
             Next
             Throw New COMException("The folder could not be found: " & EntryIDFolder)
-        End Function
-
-        Public Function GetDefaultFolder(ByVal name As String) As MAPIFolder
-            Return Store.FindFolder(Store.RootPath & "\" & name)
         End Function
     End Class
 

@@ -1,6 +1,6 @@
-' Stand-in for the print spooler: what the Office stand-ins, the print helper and Redemption's
-' PrintOut "print" is one line appended to jobs.log in the folder named by PRINT_SPOOL (else a
-' print-spool folder in the temp folder): program, printer, file and options, separated by tabs.
+' Stand-in for the print spooler: each job that the Office stand-ins, the print helper and
+' Redemption's PrintOut print is one line appended to jobs.log in the folder named by PRINT_SPOOL
+' (else a print-spool folder in the temp folder): program, printer, file and options, tab-separated.
 ' The Windows stand-in (stubs/Win32) writes the same format.
 Imports System.IO
 
