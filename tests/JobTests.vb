@@ -21,6 +21,7 @@ Public Class JobTests
     <Fact>
     Public Sub Job2_StartupWritesAddInIdAndReadsTheUsersWordOptions()
         Dim word As New Microsoft.Office.Interop.Word.Application()
+        word.Options.CheckSpellingAsYouType = True
         word.Options.CheckGrammarAsYouType = False
         Try
             ElnetoShared.GlobalShared.m_WordSetting = Nothing

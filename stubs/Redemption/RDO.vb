@@ -123,25 +123,35 @@ Namespace Redemption
         End Property
     End Class
 
-    Public Class RDOItems
-        Private ReadOnly m_items As Outlook.Items
+    ' Redemption's collections, counted from 1: each item a view made when it is asked for.
+    Public Class RDOList(Of T)
+        Private ReadOnly m_count As Func(Of Integer)
+        Private ReadOnly m_item As Func(Of Integer, T)
 
-        Friend Sub New(ByVal items As Outlook.Items)
-            m_items = items
+        Friend Sub New(ByVal count As Func(Of Integer), ByVal item As Func(Of Integer, T))
+            m_count = count
+            m_item = item
         End Sub
 
         Public ReadOnly Property Count As Integer
             Get
-                Return m_items.Count
+                Return m_count()
             End Get
         End Property
 
-        ' From 1.
-        Default Public ReadOnly Property Item(ByVal Index As Integer) As RDOMail
+        Default Public ReadOnly Property Item(ByVal Index As Integer) As T
             Get
-                Return New RDOMail(DirectCast(m_items(Index), Outlook.OutlookItem))
+                Return m_item(Index)
             End Get
         End Property
+    End Class
+
+    Public Class RDOItems
+        Inherits RDOList(Of RDOMail)
+
+        Friend Sub New(ByVal items As Outlook.Items)
+            MyBase.New(Function() items.Count, Function(i) New RDOMail(DirectCast(items(i), Outlook.OutlookItem)))
+        End Sub
     End Class
 
     Public Class RDOStore
@@ -244,48 +254,6 @@ Namespace Redemption
         Public ReadOnly Property AddressEntry As AddressEntry
             Get
                 Return New AddressEntry(m_recip)
-            End Get
-        End Property
-    End Class
-
-    Public Class SafeRecipients
-        Private ReadOnly m_list As List(Of Outlook.Recipient)
-
-        Friend Sub New(ByVal list As List(Of Outlook.Recipient))
-            m_list = list
-        End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_list.Count
-            End Get
-        End Property
-
-        ' From 1.
-        Default Public ReadOnly Property Item(ByVal Index As Integer) As SafeRecipient
-            Get
-                Return New SafeRecipient(m_list(Index - 1))
-            End Get
-        End Property
-    End Class
-
-    Public Class RDOAttachments
-        Private ReadOnly m_list As Outlook.Attachments
-
-        Friend Sub New(ByVal list As Outlook.Attachments)
-            m_list = list
-        End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_list.Count
-            End Get
-        End Property
-
-        ' From 1.
-        Default Public ReadOnly Property Item(ByVal Index As Integer) As RDOAttachment
-            Get
-                Return New RDOAttachment(m_list(Index - 1))
             End Get
         End Property
     End Class

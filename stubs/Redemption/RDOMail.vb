@@ -64,9 +64,10 @@ Namespace Redemption
             End Get
         End Property
 
-        Public ReadOnly Property Recipients As SafeRecipients
+        Public ReadOnly Property Recipients As RDOList(Of SafeRecipient)
             Get
-                Return New SafeRecipients(Mail.Recipients)
+                Dim list As List(Of Outlook.Recipient) = Mail.Recipients
+                Return New RDOList(Of SafeRecipient)(Function() list.Count, Function(i) New SafeRecipient(list(i - 1)))
             End Get
         End Property
 
@@ -76,9 +77,10 @@ Namespace Redemption
             End Get
         End Property
 
-        Public ReadOnly Property Attachments As RDOAttachments
+        Public ReadOnly Property Attachments As RDOList(Of RDOAttachment)
             Get
-                Return New RDOAttachments(m_item.Attachments)
+                Dim list As Outlook.Attachments = m_item.Attachments
+                Return New RDOList(Of RDOAttachment)(Function() list.Count, Function(i) New RDOAttachment(list(i - 1)))
             End Get
         End Property
 
