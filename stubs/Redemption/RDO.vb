@@ -92,18 +92,6 @@ Namespace Redemption
             m_folder = folder
         End Sub
 
-        Public ReadOnly Property Name As String
-            Get
-                Return m_folder.Name
-            End Get
-        End Property
-
-        Public ReadOnly Property FolderPath As String
-            Get
-                Return m_folder.FolderPath
-            End Get
-        End Property
-
         Public ReadOnly Property EntryID As String
             Get
                 Return m_folder.EntryID
@@ -181,12 +169,6 @@ Namespace Redemption
             Me.Name = name
             Me.SMTPAddress = smtpAddress
         End Sub
-
-        Public ReadOnly Property Address As String
-            Get
-                Return SMTPAddress
-            End Get
-        End Property
     End Class
 
     ' The address entry of a recipient (Redemption's Safe* address entry).
@@ -201,18 +183,6 @@ Namespace Redemption
         Public ReadOnly Property Type As String
             Get
                 Return m_recip.AddressType
-            End Get
-        End Property
-
-        Public ReadOnly Property Address As String
-            Get
-                Return m_recip.Address
-            End Get
-        End Property
-
-        Public ReadOnly Property Name As String
-            Get
-                Return m_recip.Name
             End Get
         End Property
 
@@ -242,12 +212,6 @@ Namespace Redemption
         Public ReadOnly Property Address As String
             Get
                 Return m_recip.Address
-            End Get
-        End Property
-
-        Public ReadOnly Property Name As String
-            Get
-                Return m_recip.Name
             End Get
         End Property
 
