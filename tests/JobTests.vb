@@ -154,6 +154,9 @@ Public Class JobTests
         Assert.True(New CPrintHTML().PrintHTML(page, New CPrintItem.Options()))
         Dim line As String = Assert.Single(SpoolLines())
         Assert.Matches("^Word\t[^\t]+\t.*menu\.html\tcopies=2;.*orientation=landscape; margins=72,72,72,72;.*firstline=Menu of the day$", line)
+        Dim running As Integer = Microsoft.Office.Interop.Word.Application.Running
+        Assert.False(New CPrintHTML().PrintHTML(Path.Combine(Spool, "gone.html"), New CPrintItem.Options()))
+        Assert.True(Threading.SpinWait.SpinUntil(Function() Microsoft.Office.Interop.Word.Application.Running <= running, 2000), "Word is left running")
     End Sub
 
     ' The path of a settings file in the engine's folder, removed now and when the case ends.

@@ -1,4 +1,6 @@
 Imports System.IO
+Imports System.IO.Compression
+Imports AutoPrint.AutoPrintShared
 Imports Xunit
 Imports Outlook = Microsoft.Office.Interop.Outlook
 
@@ -98,6 +100,32 @@ Public Class RuleTests
         Arrive("types.eml")
         Assert.Equal(1, Printed("PrintHelperGnostice", "a-\d+\.pdf"))
         Assert.Equal("someone else's", File.ReadAllText(taken))
+    End Sub
+
+    <Fact>
+    Public Sub MacroEnabledWorkbookIsPrintedWithMacrosOff()
+        Dim book As String = Path.Combine(Spool, "macros.xlsm")
+        Using zip As ZipArchive = ZipFile.Open(book, ZipArchiveMode.Create)
+            zip.CreateEntry("xl/vbaProject.bin")
+        End Using
+        Assert.True(New CPrintItem().PrintXLS(book))
+        Assert.DoesNotContain("macros=", Assert.Single(SpoolLines()))
+    End Sub
+
+    <Fact>
+    Public Sub MailInAZipIsPrintedWithItsOwnAttachments()
+        Settings("PrintAttachmentsWanted=1", "FilterAttachmentsText=*.*")
+        Start()
+        Dim zipped As New MemoryStream()
+        Using zip As New ZipArchive(zipped, ZipArchiveMode.Create, True)
+            zip.CreateEntryFromFile(Data("html.eml"), "menu.eml")
+        End Using
+        Dim item As Outlook.MailItem = Engine.olApp.CreateItem(Outlook.OlItemType.olMailItem)
+        item.Attachments.Add(New Outlook.Attachment With {.FileName = "menu.zip", .Data = zipped.ToArray()})
+        Engine.Inbox.Items.Add(item)
+        Raise(item)
+        Assert.Equal(1, Printed("Word", "page(-\d+)?\.html"))
+        Assert.Single(SpoolLines())
     End Sub
 
     <Fact>

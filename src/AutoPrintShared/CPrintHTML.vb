@@ -69,7 +69,7 @@ Public Class CPrintHTML
             If Not wrdDoc Is Nothing Then
                 nLineNumber = 12
                 'Move the cursor to the beginning of the document.
-                wrdDoc.ActiveWindow.Selection.HomeKey(Microsoft.Office.Interop.Word.WdStoryType.wdTextFrameStory, Microsoft.Office.Interop.Word.WdMovementType.wdMove)
+                wrdDoc.ActiveWindow.Selection.HomeKey(Microsoft.Office.Interop.Word.WdUnits.wdStory, Microsoft.Office.Interop.Word.WdMovementType.wdMove)
 
                 'Insert the page break.
                 wrdDoc.ActiveWindow.Selection.InsertBreak()
@@ -110,7 +110,8 @@ Public Class CPrintHTML
 
                 'Print
                 nLineNumber = 20
-                wrdDoc.PrintOut(Background:=True, Range:=wrdRange, Copies:=iNumCopies, Pages:=sPageRange, Collate:=bCollate, ActivePrinterMacGX:=iDuplex)
+                ' In the foreground, so that closing the document and quitting Word below cancel no job.
+                wrdDoc.PrintOut(Background:=False, Range:=wrdRange, Copies:=iNumCopies, Pages:=sPageRange, Collate:=bCollate, ActivePrinterMacGX:=iDuplex)
                 nLineNumber = 22
                 bSuccess = True
                 GlobalShared.WriteToLog("PrintHTMLW", "Successfully printed " & strPath)
@@ -129,9 +130,14 @@ Public Class CPrintHTML
         appWORD = Nothing
         Return bSuccess
 
-' Errors after bSuccess is set still return True. Word is not quit on this path.
+' Errors after bSuccess is set still return True. The document is closed and Word quit here too.
 ErrorHandler:
         CYSUtil.YSUtil_MsgBox("Error occurred at line & " & nLineNumber & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrint.PrintHTMLW")
+        If Not wrdDoc Is Nothing Then wrdDoc.Close(False)
+        If Not appWORD Is Nothing AndAlso appWORD.Documents.Count = 0 Then
+            appWORD.Quit(False)
+            CYSUtil.YSUtil_DestroyComObject(appWORD)
+        End If
         Return bSuccess
     End Function
 

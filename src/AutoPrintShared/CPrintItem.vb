@@ -216,6 +216,7 @@ Public Class CPrintItem
 
             Else
                 PrintItem = False
+                RestoreDefaultPrinter()
                 Exit Function
             End If
         End If    'If printOutlookMessage Then
@@ -392,7 +393,7 @@ Public Class CPrintItem
                             Else
                                 If UCase(strExt) = "XLS" Or UCase(strExt) = "CSV" Or UCase(strExt) = "XLSM" Or UCase(strExt) = "XLSX" Or UCase(strExt) = "XLTX" Or UCase(strExt) = "XLTM" Then   'Print XLS
                                     printOutlookMessage = PrintXLS(m_myOSpath)
-                                    ProcessInfo.HasBeenPrinted = True
+                                    ProcessInfo.HasBeenPrinted = printOutlookMessage
                                 Else
                                     If UCase(strExt) = "PPT" Or UCase(strExt) = "PPTX" Or UCase(strExt) = "PPTM" Or UCase(strExt) = "POTX" Or UCase(strExt) = "POTM" Or UCase(strExt) = "PPAM" Or _
                                         UCase(strExt) = "PPSX" Or UCase(strExt) = "PPSM" Or UCase(strExt) = "PPS" Or UCase(strExt) = "POT" Then   'Print PowerPoint PPT
@@ -515,6 +516,7 @@ L0:     'Error
         Dim tempPath As String = YSUtil_GetUserTempFolder(useDocument1)
         Dim msg As String = "Error occurred at line " & lc_where & ".  Reason: " & myErrString
         YSUtil_MsgBox(msg, MsgBoxResult.Ok, "AutoPrint.PrintItem")
+        RestoreDefaultPrinter()
 
         Exit Function
 
@@ -937,9 +939,9 @@ L0:
         myStreamWriter.Dispose()
         myStreamWriter = Nothing
 
-        WriteToLog("PrintItem", "Preparing PDF at " & ProcessInfo.PrintFileName)
+        WriteToLog("PrintItem", "Preparing PDF at " & myLongFileName)
 
-        WaitForFile(ProcessInfo.PrintFileName, "AutoPrint", "Auto Print")
+        WaitForFile(myLongFileName, "AutoPrint", "Auto Print")
 
         SafeNativeMethods.ShellExecute(0, "Open", """" & My.Application.Info.DirectoryPath & "\" & PrintHelperRunning & ".exe """, """" & mySourceFile & """", "", 0)
 
@@ -965,6 +967,8 @@ L0:
 
 L0:     'Error
         YSUtil_MsgBox("Error occurred at line " & lc_where & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrint.PrintPPT")
+        If powerpointDoc IsNot Nothing Then powerpointDoc.Close()
+        If powerpointApp IsNot Nothing AndAlso powerpointApp.Presentations.Count = 0 Then powerpointApp.Quit()
         Return False
 
     End Function
@@ -980,7 +984,7 @@ L0:     'Error
 
         'Will create a XML file and wait for task to be processed, to send error between processes in order to set retry
         Dim oPL As New ElnetoShared.CProcessList
-        Dim ItsRunning As Boolean = oPL.IsProcessRunning("PrintHelperEx")
+        Dim ItsRunning As Boolean = oPL.IsProcessRunning(If(GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "PrintStyle", "BuiltIn") = "BuiltIn", "PrintHelperGnostice", "PrintHelperAtalasoft"))
         If ItsRunning = True Then
             Dim msg As String = "Error occurred.  Trying to print a new file before the previous one has fully exited. Increase the delay between print jobs. Continuing anyway..."
             YSUtil_MsgBox(msg, vbOKOnly, "AutoPrint.PrintItem")
@@ -1004,9 +1008,9 @@ L0:     'Error
         myStreamWriter.WriteLine("<PDF_DPI>" & pdfDdpi & "</PDF_DPI>")
 
         myStreamWriter.WriteLine("<Password></Password>")
-        ProcessInfo.PrintFileName = ProcessInfo.PrintFileName.Replace("&", "&amp;") ' 5.6 update filename incoreporter a ‘&’ karacter
-        WriteToLog("PrintItem", "New strPath: " & ProcessInfo.PrintFileName)
-        myStreamWriter.WriteLine("<FileToPrint>CDATA[" & ProcessInfo.PrintFileName & "]</FileToPrint>")    'Doesn't matter which path this is...
+        Dim escapedFileName As String = ProcessInfo.PrintFileName.Replace("&", "&amp;") ' 5.6 update filename incoreporter a ‘&’ karacter
+        WriteToLog("PrintItem", "New strPath: " & escapedFileName)
+        myStreamWriter.WriteLine("<FileToPrint>CDATA[" & escapedFileName & "]</FileToPrint>")    'Doesn't matter which path this is...
 
         myStreamWriter.WriteLine("</PrinterRequest>")
         myStreamWriter.Flush()
@@ -1089,10 +1093,10 @@ L0:     'Error
             myStreamWriter.WriteLine("<PDF_DPI>" & pdfDdpi & "</PDF_DPI>")
             myStreamWriter.WriteLine("<Password></Password>")
 
-            ProcessInfo.PrintFileName = ProcessInfo.PrintFileName.Replace("&", "&amp;") ' 5.6 update filename incoreporter a ‘&’ karacter
-            WriteToLog("PrintItem", "New strPath: " & ProcessInfo.PrintFileName)
+            escapedFileName = ProcessInfo.PrintFileName.Replace("&", "&amp;") ' 5.6 update filename incoreporter a ‘&’ karacter
+            WriteToLog("PrintItem", "New strPath: " & escapedFileName)
             'Doesn't matter which path this is...
-            myStreamWriter.WriteLine("<FileToPrint>CDATA[" & ProcessInfo.PrintFileName & "]</FileToPrint>")
+            myStreamWriter.WriteLine("<FileToPrint>CDATA[" & escapedFileName & "]</FileToPrint>")
 
             myStreamWriter.WriteLine("</PrinterRequest>")
             myStreamWriter.Flush()
@@ -1166,11 +1170,10 @@ L0:     YSUtil_MsgBox("Error occurred at line " & lc_where & ". Reason: " & Err.
                 End If
             End If
         Catch ex As Exception
+            ReplaceTextInFile = False
         End Try
 
         MyFileSystemObject = Nothing
-
-        ReplaceTextInFile = True
 
     End Function
 
@@ -1239,7 +1242,8 @@ L0:     YSUtil_MsgBox("Error occurred at line " & lc_where & ". Reason: " & Err.
                 wrdRange = Word.WdPrintOutRange.wdPrintSelection
             End If
             Dim sPageRange As String = myPrinterSettings.FromPage & "-" & myPrinterSettings.ToPage
-            wrdDoc.PrintOut(Background:=True, Range:=wrdRange, Copies:=myPrinterSettings.Copies, Pages:=sPageRange, Collate:=myPrinterSettings.Collate, ActivePrinterMacGX:=myPrinterSettings.Duplex)
+            ' In the foreground, so that closing the document and Word below cancel no job
+            wrdDoc.PrintOut(Background:=False, Range:=wrdRange, Copies:=myPrinterSettings.Copies, Pages:=sPageRange, Collate:=myPrinterSettings.Collate, ActivePrinterMacGX:=myPrinterSettings.Duplex)
             PrintDOC = True
             WriteToLog("PrintDOC", "Successfully printed " & strPath)
 
@@ -1254,6 +1258,8 @@ L0:     YSUtil_MsgBox("Error occurred at line " & lc_where & ". Reason: " & Err.
 
 L0:     'Error
         YSUtil_MsgBox("Error occurred at line " & lc_where & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrint.PrintDOC")
+        If wrdDoc IsNot Nothing Then wrdDoc.Close(False)
+        If m_myWordApp IsNot Nothing Then CloseWord()    'Puts back the user's Word options
     End Function
 
     Private Function GetUniqueXMLFileName() As String
@@ -1635,6 +1641,7 @@ L0:
 
         lc_where = 2
         Dim excelApp As Excel.Application = New Excel.Application 'Create an instance of Excel to work with...
+        excelApp.AutomationSecurity = Microsoft.Office.Core.MsoAutomationSecurity.msoAutomationSecurityForceDisable
         excelApp.DisplayAlerts = False
         excelApp.ShowStartupDialog = False
         excelApp.ShowWindowsInTaskbar = False
@@ -1685,6 +1692,8 @@ L0:
 
 L0:     'Error
         YSUtil_MsgBox("Error occurred at line " & lc_where & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrint.PrintXLS")
+        If xlBook IsNot Nothing Then xlBook.Close(False)
+        If excelApp IsNot Nothing AndAlso excelApp.Workbooks.Count = 0 Then excelApp.Quit()
 
     End Function
 
@@ -1728,7 +1737,7 @@ L0:     'Error
                 PrintHelperRunning = "PrintHelperAtalasoft"
             End If
             Dim oPL As New ElnetoShared.CProcessList
-            Dim ItsRunning As Boolean = oPL.IsProcessRunning("PrintHelperEx")
+            Dim ItsRunning As Boolean = oPL.IsProcessRunning(PrintHelperRunning)
             If ItsRunning = True Then
                 Dim msg As String = "Error occurred.  Trying to print a new file before the previous one has fully exited.  Increase the delay between print jobs.  Continuing anyway..."
                 YSUtil_MsgBox(msg, vbOKOnly, "AutoPrint.PrintHTML")
@@ -1750,9 +1759,9 @@ L0:     'Error
             WriteToLog("PrintItem", "New strPath: " & strPath)
             myStreamWriter.WriteLine("<PDF_DPI>300</PDF_DPI>")
             myStreamWriter.WriteLine("<Password></Password>")
-            strPath = strPath.Replace("&", "&amp;") ' 5.6 update filename incoreporter a ‘&’ karacter
+            Dim escapedPath As String = strPath.Replace("&", "&amp;") ' 5.6 update filename incoreporter a ‘&’ karacter
 
-            myStreamWriter.WriteLine("<FileToPrint>CDATA[" & strPath & "]</FileToPrint>")   'Doesn't matter which path this is...
+            myStreamWriter.WriteLine("<FileToPrint>CDATA[" & escapedPath & "]</FileToPrint>")   'Doesn't matter which path this is...
             myStreamWriter.WriteLine("</PrinterRequest>")
             myStreamWriter.Flush()
             myStreamWriter.Close()
@@ -1923,9 +1932,9 @@ L0:     'Error
         myStreamWriter.WriteLine("<PrintStyle>" & mySetting & "</PrintStyle>")
         myStreamWriter.WriteLine("<PDF_DPI>300</PDF_DPI>")
         myStreamWriter.WriteLine("<Password></Password>")
-        strPath = strPath.Replace("&", "&amp;")
-        WriteToLog("PrintItem", "New strPath: " & strPath)
-        myStreamWriter.WriteLine("<FileToPrint>CDATA[" & strPath & "]</FileToPrint>")
+        Dim escapedPath As String = strPath.Replace("&", "&amp;")
+        WriteToLog("PrintItem", "New strPath: " & escapedPath)
+        myStreamWriter.WriteLine("<FileToPrint>CDATA[" & escapedPath & "]</FileToPrint>")
 
         myStreamWriter.WriteLine("</PrinterRequest>")
         myStreamWriter.Flush()
@@ -2076,7 +2085,7 @@ L0:     'Error
                 lc_where = 30
             ElseIf myDestFileExtension = ".xls" Or myDestFileExtension = ".csv" Or myDestFileExtension = ".xlsm" Or myDestFileExtension = ".xlsx" Or myDestFileExtension = ".xltx" Or myDestFileExtension = ".xltm" Then
                 printed = PrintXLS(myDestFileName)
-                ProcessInfo.HasBeenPrinted = True
+                ProcessInfo.HasBeenPrinted = printed
             ElseIf myDestFileExtension = ".ppt" Or myDestFileExtension = ".pptx" Or myDestFileExtension = ".pptm" Or myDestFileExtension = ".potx" Or myDestFileExtension = ".potm" Or myDestFileExtension = ".ppam" Or _
                 myDestFileExtension = ".ppsx" Or myDestFileExtension = ".ppsm" Or myDestFileExtension = ".pps" Or myDestFileExtension = ".pot" Then
                 printed = PrintPPT(myDestFileName)
@@ -2113,8 +2122,8 @@ L0:     'Error
                 ElseIf myDestFileExtension = ".tnef" Then
                     safeMail.Import(myDestFileName, 1025)
                 End If
-                ProcessInfo.AttachmentEmail = CType(safeMail, RDOMail)
-                printed = PrintItemAttachment(CType(safeMail, RDOMail), ProcessInfo.PrintEverything)
+                ProcessInfo.AttachmentEmail = ProcessInfo.RdoSession.GetRDOObjectFromOutlookObject(myMailItem)
+                printed = PrintItemAttachment(ProcessInfo.AttachmentEmail, ProcessInfo.PrintEverything)
                 If printed Then
                     WriteToLog("CheckEmailFilters", "Successfully submitted " & myDestFileName & " print job")
                 End If
@@ -2143,6 +2152,7 @@ L0:     'Error
 
 L0:     'Error
         YSUtil_MsgBox("Error occurred at line: " & lc_where & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrint.PrintZip")
+        If zip IsNot Nothing Then zip.Close()
     End Function
 
     Public Function PrintItemAttachment(ByVal myRDOEmail As RDOMail, ByVal printEverything As Boolean) As Boolean

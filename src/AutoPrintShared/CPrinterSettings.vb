@@ -16,6 +16,7 @@ Public Class CPrinterSettings
         On Error GoTo Error_Handler
         Dim iWhere As Integer = 2
         Dim page As PageSettings = Nothing
+        Dim sr As StreamReader = Nothing
         iWhere = 4
         page = New PageSettings
         Dim myDeserializeObject As New System.Xml.Serialization.XmlSerializer(page.GetType)
@@ -28,7 +29,7 @@ Public Class CPrinterSettings
         End If
         If File.Exists(myPageSettingsFile) = True Then
             iWhere = 8
-            Dim sr As New StreamReader(myPageSettingsFile)
+            sr = New StreamReader(myPageSettingsFile)
             page = Nothing
             page = TryCast(myDeserializeObject.Deserialize(sr), PageSettings)
             sr.Close()
@@ -42,9 +43,10 @@ Public Class CPrinterSettings
         myDeserializeObject = Nothing
         Return page
 ' On error, this returns the printer's DefaultPageSettings rather than the page object being
-' loaded.
+' loaded, and closes the file if it was opened.
 Error_Handler:
         YSUtil_MsgBox("Error occurred at line " & iWhere & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrint.FetchPageSettings")
+        If sr IsNot Nothing Then sr.Close()
         If page Is Nothing Then
             page = New PageSettings
         End If
@@ -97,23 +99,23 @@ Error_Handler:
                 pageSettings = ReadMyPageSettings(myPageSettingsFile)
                 If pageSettings Is Nothing Then
                     pageSettings = New PageSettings
-                    ' Margins are in hundredths of an inch, so 50 is half an inch on each side.
-                    pageSettings.PrinterSettings.DefaultPageSettings.Margins.Top = 50
-                    pageSettings.PrinterSettings.DefaultPageSettings.Margins.Left = 50
-                    pageSettings.PrinterSettings.DefaultPageSettings.Margins.Right = 50
-                    pageSettings.PrinterSettings.DefaultPageSettings.Margins.Bottom = 50
-                    ' The margins were set on this same DefaultPageSettings object, so switching
-                    ' to it keeps them.
+                    ' Each read of DefaultPageSettings can give a new object, so the margins go on
+                    ' the one kept.
                     pageSettings = pageSettings.PrinterSettings.DefaultPageSettings
+                    ' Margins are in hundredths of an inch, so 50 is half an inch on each side.
+                    pageSettings.Margins.Top = 50
+                    pageSettings.Margins.Left = 50
+                    pageSettings.Margins.Right = 50
+                    pageSettings.Margins.Bottom = 50
                 End If
             End If
         Else
             pageSettings = New PageSettings
-            pageSettings.PrinterSettings.DefaultPageSettings.Margins.Top = 50
-            pageSettings.PrinterSettings.DefaultPageSettings.Margins.Left = 50
-            pageSettings.PrinterSettings.DefaultPageSettings.Margins.Right = 50
-            pageSettings.PrinterSettings.DefaultPageSettings.Margins.Bottom = 50
             pageSettings = pageSettings.PrinterSettings.DefaultPageSettings
+            pageSettings.Margins.Top = 50
+            pageSettings.Margins.Left = 50
+            pageSettings.Margins.Right = 50
+            pageSettings.Margins.Bottom = 50
         End If
 
         iWhere = 4
@@ -184,20 +186,20 @@ Error_Handler:
                 pageSettings = ReadMyPageSettings(myPageSettingsFile)
                 If pageSettings Is Nothing Then
                     pageSettings = New PageSettings
-                    pageSettings.PrinterSettings.DefaultPageSettings.Margins.Top = 50
-                    pageSettings.PrinterSettings.DefaultPageSettings.Margins.Left = 50
-                    pageSettings.PrinterSettings.DefaultPageSettings.Margins.Right = 50
-                    pageSettings.PrinterSettings.DefaultPageSettings.Margins.Bottom = 50
                     pageSettings = pageSettings.PrinterSettings.DefaultPageSettings
+                    pageSettings.Margins.Top = 50
+                    pageSettings.Margins.Left = 50
+                    pageSettings.Margins.Right = 50
+                    pageSettings.Margins.Bottom = 50
                 End If
             End If
         Else
             pageSettings = New PageSettings
-            pageSettings.PrinterSettings.DefaultPageSettings.Margins.Top = 50
-            pageSettings.PrinterSettings.DefaultPageSettings.Margins.Left = 50
-            pageSettings.PrinterSettings.DefaultPageSettings.Margins.Right = 50
-            pageSettings.PrinterSettings.DefaultPageSettings.Margins.Bottom = 50
             pageSettings = pageSettings.PrinterSettings.DefaultPageSettings
+            pageSettings.Margins.Top = 50
+            pageSettings.Margins.Left = 50
+            pageSettings.Margins.Right = 50
+            pageSettings.Margins.Bottom = 50
         End If
 
         iWhere = 6

@@ -1,9 +1,10 @@
 ' Stand-in for Word's object model (Microsoft.Office.Interop.Word). There is no Word here: a
 ' document is the text of its file (HTML and MHTML reduced to text, .docx to its text runs, RTF
 ' stripped of control words), kept in memory with paragraph marks as vbCr and page breaks as
-' Chr(12). PrintOut appends one line to the print spool log; SaveAs wdFormatPDF writes a small PDF
-' of the text. The options of the spool line: copies, range, pages, collate (as given),
-' orientation, margins (points: top,left,right,bottom), pagenumbers (when added) and firstline.
+' Chr(12). PrintOut appends one line to the print spool log (a background print half a second
+' later, unless the document is closed first); SaveAs wdFormatPDF writes a small PDF of the text.
+' The options of the spool line: copies, range, pages, collate (as given), orientation, margins
+' (points: top,left,right,bottom), pagenumbers (when added) and firstline.
 Imports System.IO
 Imports System.Net
 Imports System.Runtime.InteropServices
@@ -23,8 +24,8 @@ Namespace Microsoft.Office.Interop.Word
         wdPrintRangeOfPages = 4
     End Enum
 
-    Public Enum WdStoryType
-        wdTextFrameStory = 5
+    Public Enum WdUnits
+        wdStory = 6
     End Enum
 
     Public Enum WdMovementType
@@ -71,6 +72,9 @@ Namespace Microsoft.Office.Interop.Word
     End Enum
 
     Public Class Application
+        ' Word programs started and not yet quit, as a task list would show them.
+        Private Shared s_running As Integer
+        Private m_quit As Boolean
         Friend Printer As String = ""
 
         Public Property AutomationSecurity As MsoAutomationSecurity = MsoAutomationSecurity.msoAutomationSecurityLow
@@ -81,12 +85,27 @@ Namespace Microsoft.Office.Interop.Word
         ' Late-bound in the module: FilePrintSetup(Printer:=, DoNotSetAsSysDefault:=).
         Public ReadOnly Property WordBasic As Object = New WordBasicCommands(Me)
 
+        Public Sub New()
+            Threading.Interlocked.Increment(s_running)
+        End Sub
+
+        Public Shared ReadOnly Property Running As Integer
+            Get
+                Return s_running
+            End Get
+        End Property
+
         Public Function InchesToPoints(ByVal Inches As Single) As Single
             Return Inches * 72
         End Function
 
+        ' Closes every document, which cancels their background print jobs, and ends the program.
         Public Sub Quit(Optional ByVal SaveChanges As Object = Nothing, Optional ByVal OriginalFormat As Object = Nothing, Optional ByVal RouteDocument As Object = Nothing)
-            Documents.Opened.Clear()
+            For Each doc As Document In Documents.Opened.ToList()
+                doc.Close(SaveChanges)
+            Next
+            If Not m_quit Then Threading.Interlocked.Decrement(s_running)
+            m_quit = True
         End Sub
     End Class
 
@@ -169,6 +188,7 @@ Namespace Microsoft.Office.Interop.Word
         Friend Body As String
         Friend SelStart, SelEnd As Integer
         Friend ReadOnly PageNumberPlaces As New List(Of String)
+        Private m_background As Action
 
         Public ReadOnly Property ActiveWindow As Window
         Public ReadOnly Property PageSetup As New PageSetup()
@@ -237,10 +257,20 @@ Namespace Microsoft.Office.Interop.Word
             Dim p As PageSetup = PageSetup
             Dim margins As String = String.Join(",", New Single() {p.TopMargin, p.LeftMargin, p.RightMargin, p.BottomMargin}.Select(Function(m) m.ToString(Globalization.CultureInfo.InvariantCulture)))
             Dim firstLine As String = Body.Split(New Char() {ChrW(13), ChrW(11), ChrW(12)}).Select(Function(l) l.Trim()).FirstOrDefault(Function(l) l <> "")
-            PrintSpool.SpoolLog.Write("Word", m_docs.App.Printer, m_path, OfficeFiles.Opts(
+            Dim printer As String = m_docs.App.Printer, options As String = OfficeFiles.Opts(
                 "copies", Copies, "range", Range, "pages", Pages, "collate", Collate,
                 "orientation", If(p.Orientation = WdOrientation.wdOrientLandscape, "landscape", "portrait"), "margins", margins,
-                "pagenumbers", If(PageNumberPlaces.Count = 0, Nothing, String.Join(",", PageNumberPlaces)), "firstline", If(firstLine, "")))
+                "pagenumbers", If(PageNumberPlaces.Count = 0, Nothing, String.Join(",", PageNumberPlaces)), "firstline", If(firstLine, ""))
+            Dim job As Action = Sub() PrintSpool.SpoolLog.Write("Word", printer, m_path, options)
+            If Background Is Nothing OrElse Not CBool(Background) Then
+                job()
+            Else
+                ' A background job reaches the spooler a moment later; closing the document first cancels it.
+                m_background = job
+                Threading.Tasks.Task.Delay(500).ContinueWith(Sub(t)
+                                                                 If Threading.Interlocked.CompareExchange(m_background, Nothing, job) Is job Then job()
+                                                             End Sub)
+            End If
         End Sub
 
         Public Sub SaveAs(ByVal FileName As Object, Optional ByVal FileFormat As Object = Nothing, Optional ByVal AddToRecentFiles As Object = Nothing)
@@ -252,6 +282,7 @@ Namespace Microsoft.Office.Interop.Word
         End Sub
 
         Public Sub Close(Optional ByVal SaveChanges As Object = Nothing)
+            m_background = Nothing
             m_docs.Opened.Remove(Me)
         End Sub
     End Class

@@ -1,4 +1,4 @@
-' Replaces Redemption's RDOMail, RDOEncryptedMessage and SafeMailItem: a view over an Outlook
+' Replaces Redemption's RDOMail, RDOEncryptedMessage and SafeMailItem: views over an Outlook
 ' stand-in item, which holds the message data. Import reads .eml and TNEF files with MimeKit and
 ' .msg files with MsgReader into that item; SaveAs writes the mail as HTML; PrintOut spools it.
 Imports System.IO
@@ -15,9 +15,6 @@ Namespace Redemption
         Private Const PR_SECURITY_FLAGS As String = "http://schemas.microsoft.com/mapi/proptag/0x6E010003"
         Private Const SignedClass As String = "IPM.Note.SMIME.MultipartSigned"
         Protected m_item As Outlook.OutlookItem
-
-        Protected Sub New()
-        End Sub
 
         Friend Sub New(ByVal item As Outlook.OutlookItem)
             m_item = item
@@ -292,21 +289,14 @@ Namespace Redemption
         End Function
     End Class
 
+    ' Wraps an Outlook item; it is no RDOMail.
     <ProgId("SSOutlook.SSSafeMailItem")>
     Public Class SafeMailItem
-        Inherits RDOMail
-
-        Public Sub New()
-        End Sub
-
         ' The Outlook item it wraps.
         Public Property Item As Object
-            Get
-                Return m_item
-            End Get
-            Set(ByVal value As Object)
-                m_item = DirectCast(value, Outlook.OutlookItem)
-            End Set
-        End Property
+
+        Public Sub Import(ByVal Path As String, ByVal Type As Integer)
+            Call New RDOMail(DirectCast(Item, Outlook.OutlookItem)).Import(Path, Type)
+        End Sub
     End Class
 End Namespace
