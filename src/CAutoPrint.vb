@@ -198,9 +198,10 @@ ErrorHandler:
             opts.WhatToPrintAttachmentsWanted = True
 
 
-            ' _ProcessPrint and _ProcessBusy hold a single job. Both Print and YSSendMessage
-            ' replace them when they start.
+            ' _ProcessPrint and _ProcessBusy hold the latest job. Both Print and YSSendMessage
+            ' replace them when they start, so each waits for and reads its own job.
             _ProcessPrint = New CPrintItem()
+            Dim job As CPrintItem = _ProcessPrint
 
             _ProcessPrint.ProcessInfo.RdoSession = m_rdoSession
             _ProcessPrint.ProcessInfo.Engine = GlobalShared.m_engine
@@ -210,18 +211,19 @@ ErrorHandler:
             _ProcessPrint.ProcessInfo.PrintFileName = thePDF
             _ProcessBusy = True
             Dim workerThread = New Thread(AddressOf DoWork)
-            workerThread.Start()
+            workerThread.Start(job)
 
-            ' This blocks the caller until DoWork clears _ProcessBusy. DoEvents keeps the calling
+            ' This blocks the caller until the worker has printed. DoEvents keeps the calling
             ' thread's message loop running while the worker prints.
-            While _ProcessBusy
+            While workerThread.IsAlive
                 Application.DoEvents()
                 Thread.Sleep(100)
             End While
 
             WriteToLog("YSSendMessage", "Printing: " & thePDF)
+            job.Dispose()
 
-            If _ProcessPrint.ProcessInfo.success Then
+            If job.ProcessInfo.success Then
                 WriteToLog("YSSendMessage", "Successfully printed: " & thePDF)
                 Return "True"
             Else
@@ -451,6 +453,7 @@ ErrorHandler:
                                 ' the single configured one.
                                 If Not (itemUnk.Categories & "").Contains(speedPrintSucceedcategory) Then
                                     itemUnk.Categories = speedPrintSucceedcategory
+                                    itemUnk.Save()
                                 Else
                                     WriteToLog("PrintNow", "Category found : " & speedPrintSucceedcategory)
                                 End If
@@ -483,6 +486,8 @@ ErrorHandler:
                         On Error Resume Next
                         itemUnk = olApplication.Session.GetItemFromID(entryId)
                         On Error GoTo errHandler
+                        ' When the item cannot be opened again by its ID, the item at hand is marked.
+                        If itemUnk Is Nothing Then itemUnk = item
                         ' An empty value or "(none)" means no failure category is applied.
                         markEmailCateg = GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "PrintFailureCategory", "(none)")
                         If markEmailCateg = vbNullString Then
@@ -490,7 +495,7 @@ ErrorHandler:
                         Else
                             If markEmailCateg = "(none)" Then
                             Else
-                                If itemUnk.Categories.Contains(markEmailCateg) Then
+                                If (itemUnk.Categories & "").Contains(markEmailCateg) Then
                                     WriteToLog("PrintNow", "Category found : " & markEmailCateg)
                                 Else
                                     itemUnk.Categories = markEmailCateg
@@ -755,10 +760,10 @@ errHandler:
         GlobalShared.m_engine.WriteToLog(Me, functionName, msg)
     End Sub
 
-    Private Sub DoWork()
+    Private Sub DoWork(ByVal job As Object)
         Try
 
-            With _ProcessPrint
+            With CType(job, CPrintItem)
                 ' PrintPDF picks between the PDF file path in PrintFileName and the RDO mail item.
                 If (.ProcessInfo.PrintPDF) Then
                     .ProcessInfo.success = .PrintPDF()
@@ -771,7 +776,8 @@ errHandler:
             CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & e.Message, , "AutoPrint.DoPDFWork_1")
         End Try
 
-        ' This sits outside the Try, so the wait loops end even when printing throws.
+        ' This sits outside the Try, so the flag is cleared even when printing throws. Each caller
+        ' waits for its own worker thread to end.
         _ProcessBusy = False
     End Sub
 
@@ -983,16 +989,15 @@ ErrorHandler:
                 Dim [long] As Long = pa.GetProperty("http://schemas.microsoft.com/mapi/proptag/0x6E010003")
 
                 WriteToLog("IsItSigned", "Original flag value is: " & [long])
-                ' Bit 1 is only logged. Only bit 2 decides the result here, and it overrides the
-                ' message-class check. For example, a value of 3 logs both and returns True, while
-                ' a value of 1 returns False.
+                ' Bit 1 (encrypted) or bit 2 (signed) decides the result here, and it overrides
+                ' the message-class check. For example, 1, 2 or 3 returns True, while 0 returns False.
                 If [long] And 1 Then
 
                     WriteToLog("IsItSigned", "Encrypted: True")
 
                 End If
 
-                If [long] And 2 Then
+                If [long] And 3 Then
 
                     WriteToLog("IsItSigned", "Signed: True")
                     ret = True
@@ -1015,7 +1020,7 @@ ErrorHandler:
 
             End If
 
-            If [long] And 2 Then
+            If [long] And 3 Then
                 WriteToLog("IsItSignedRDO", "Signed: True")
 
                 ret = True
@@ -1048,6 +1053,7 @@ ErrorHandler:
 
 
             _ProcessPrint = New CPrintItem()
+            Dim job As CPrintItem = _ProcessPrint
 
             _ProcessPrint.ProcessInfo.RdoSession = m_rdoSession
             _ProcessPrint.ProcessInfo.Engine = GlobalShared.m_engine
@@ -1059,15 +1065,15 @@ ErrorHandler:
             _ProcessPrint.ProcessInfo.PrintFileName = ""
             _ProcessBusy = True
             Dim workerThread = New Thread(AddressOf DoWork)
-            workerThread.Start()
+            workerThread.Start(job)
 
-            While _ProcessBusy
+            While workerThread.IsAlive
                 Application.DoEvents()
                 Thread.Sleep(100)
             End While
 
-            Dim success As Boolean = _ProcessPrint.ProcessInfo.success
-            HasBeenPrinted = _ProcessPrint.ProcessInfo.HasBeenPrinted
+            Dim success As Boolean = job.ProcessInfo.success
+            HasBeenPrinted = job.ProcessInfo.HasBeenPrinted
             If (success = True) Then
                 WriteToLog("YSSendMessage", "Successfully printed email with subject '" & theRDOMail.Subject & "'")
             Else
@@ -1077,7 +1083,7 @@ ErrorHandler:
             CYSUtil.YSUtil_DestroyComObject(theRDOMail)
             theRDOMail = Nothing
             ' Disposed only after success and HasBeenPrinted have been read from ProcessInfo.
-            _ProcessPrint.Dispose()
+            job.Dispose()
             Return success
         End If
         Return False

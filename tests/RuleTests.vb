@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.IO.Compression
+Imports System.Windows.Forms
 Imports AutoPrint.AutoPrintShared
 Imports Xunit
 Imports Outlook = Microsoft.Office.Interop.Outlook
@@ -75,7 +76,10 @@ Public Class RuleTests
     Public Sub FailedPrintGivesFailureCategoryAndUnread()
         Settings("PrintAttachmentsWanted=1", "FilterAttachmentsText=*.*", "ExceptionsList=*.dat", "PrintFailureCategory=Failed")
         Start()
-        Dim item = Arrive("faulty.eml", Sub(m) m.UnRead = False)
+        Dim item = Arrive("faulty.eml", Sub(m)
+                                            m.UnRead = False
+                                            m.Categories = Nothing
+                                        End Sub)
         Assert.Empty(SpoolLines())
         Assert.Equal("Failed", item.Categories)
         Assert.True(item.UnRead)
@@ -126,6 +130,24 @@ Public Class RuleTests
         Raise(item)
         Assert.Equal(1, Printed("Word", "page(-\d+)?\.html"))
         Assert.Single(SpoolLines())
+    End Sub
+
+    ' A mail arrives (a timer's tick, pumped while the module waits) during a print request: each
+    ' keeps its own result.
+    <Fact>
+    Public Sub MailArrivingWhileAPrintRequestWaitsKeepsEachResult()
+        Settings("PrintAttachmentsWanted=1", "FilterAttachmentsText=*.docx", "PrintFailureCategory=Failed")
+        Start()
+        Dim item As Outlook.MailItem = Nothing
+        Dim tick As New Timer With {.Interval = 1}
+        AddHandler tick.Tick, Sub()
+                                  tick.Stop()
+                                  item = Arrive("faulty.eml")
+                              End Sub
+        tick.Start()
+        Assert.Equal("True", TheModule.YSSendMessage("Print:" & Data("sample.pdf")))
+        Assert.Equal("Failed", item.Categories)
+        Assert.Equal(1, Printed("PrintHelperGnostice", "sample\.pdf"))
     End Sub
 
     <Fact>
