@@ -16,7 +16,6 @@ Public Class CAutoPrint
     Private Const m_section As String = "AutoPrint"
     Private Const m_friendlyName As String = "Auto Print"
     Dim WithEvents _ProcessPrint As CPrintItem
-    Private _ProcessBusy As Boolean
 
     Private Structure SHELLEXECUTEINFO
         Dim cbSize As Integer
@@ -198,8 +197,8 @@ ErrorHandler:
             opts.WhatToPrintAttachmentsWanted = True
 
 
-            ' _ProcessPrint and _ProcessBusy hold the latest job. Both Print and YSSendMessage
-            ' replace them when they start, so each waits for and reads its own job.
+            ' _ProcessPrint holds the latest job. Both Print and YSSendMessage replace it when
+            ' they start, so each waits for and reads its own job.
             _ProcessPrint = New CPrintItem()
             Dim job As CPrintItem = _ProcessPrint
 
@@ -209,7 +208,6 @@ ErrorHandler:
             _ProcessPrint.ProcessInfo.TheOptions = opts
             _ProcessPrint.ProcessInfo.PrintPDF = True
             _ProcessPrint.ProcessInfo.PrintFileName = thePDF
-            _ProcessBusy = True
             Dim workerThread = New Thread(AddressOf DoWork)
             workerThread.Start(job)
 
@@ -775,10 +773,6 @@ errHandler:
         Catch e As Exception
             CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & e.Message, , "AutoPrint.DoPDFWork_1")
         End Try
-
-        ' This sits outside the Try, so the flag is cleared even when printing throws. Each caller
-        ' waits for its own worker thread to end.
-        _ProcessBusy = False
     End Sub
 
     Private Function FetchRDOMail(ByVal olItem As Object) As Redemption.RDOMail
@@ -1063,7 +1057,6 @@ ErrorHandler:
             _ProcessPrint.ProcessInfo.TheOptions = opts
             _ProcessPrint.ProcessInfo.PrintPDF = False
             _ProcessPrint.ProcessInfo.PrintFileName = ""
-            _ProcessBusy = True
             Dim workerThread = New Thread(AddressOf DoWork)
             workerThread.Start(job)
 

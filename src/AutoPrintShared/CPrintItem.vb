@@ -983,8 +983,14 @@ L0:     'Error
         PrintPDF = False
 
         'Will create a XML file and wait for task to be processed, to send error between processes in order to set retry
+        Dim PrintHelperRunning As String = GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "PrintStyle", "BuiltIn")
+        If PrintHelperRunning = "BuiltIn" Then
+            PrintHelperRunning = "PrintHelperGnostice"
+        Else
+            PrintHelperRunning = "PrintHelperAtalasoft"
+        End If
         Dim oPL As New ElnetoShared.CProcessList
-        Dim ItsRunning As Boolean = oPL.IsProcessRunning(If(GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "PrintStyle", "BuiltIn") = "BuiltIn", "PrintHelperGnostice", "PrintHelperAtalasoft"))
+        Dim ItsRunning As Boolean = oPL.IsProcessRunning(PrintHelperRunning)
         If ItsRunning = True Then
             Dim msg As String = "Error occurred.  Trying to print a new file before the previous one has fully exited. Increase the delay between print jobs. Continuing anyway..."
             YSUtil_MsgBox(msg, vbOKOnly, "AutoPrint.PrintItem")
@@ -1023,12 +1029,6 @@ L0:     'Error
 
         WaitForFile(ProcessInfo.PrintFileName, "AutoPrint", "Auto Print")
 
-        Dim PrintHelperRunning As String = GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "PrintStyle", "BuiltIn")
-        If PrintHelperRunning = "BuiltIn" Then
-            PrintHelperRunning = "PrintHelperGnostice"
-        Else
-            PrintHelperRunning = "PrintHelperAtalasoft"
-        End If
         'Run Print
 
         ' Call the ShellExecute function to start the print helper with our request file.
