@@ -240,14 +240,14 @@ Public Class CPrintItem
             Dim strPath As String
             strPath = YSUtil_GetUserTempFolder(useDocument)
 
-            lc_where = SE_ERR_SHARE
+            lc_where = 26
             For Icount = 0 To attachmentsCount - 1
-                lc_where = SE_ERR_DDETIMEOUT
+                lc_where = 28
                 myAttachment = attachments.Item(Icount)
-                lc_where = SE_ERR_DDEBUSY
+                lc_where = 30
                 If myAttachment.Type = Redemption.rdoAttachmentType.olOLE = False Then
 
-                    lc_where = SE_ERR_DLLNOTFOUND
+                    lc_where = 32
                     If myAttachment.FileName <> "" Then
                         futureFileName = myAttachment.FileName
                     Else
@@ -399,7 +399,7 @@ Public Class CPrintItem
                                         UCase(strExt) = "PPSX" Or UCase(strExt) = "PPSM" Or UCase(strExt) = "PPS" Or UCase(strExt) = "POT" Then   'Print PowerPoint PPT
                                         printOutlookMessage = PrintPPT(m_myOSpath)
                                         ProcessInfo.HasBeenPrinted = True
-                                        lc_where = SE_ERR_DLLNOTFOUND
+                                        lc_where = 32
                                     Else
                                         If UCase(strExt) = "PDF" Then
                                             ProcessInfo.PrintFileName = m_myOSpath
@@ -2116,11 +2116,11 @@ L0:     'Error
                 safeMail = CreateObject("SSOutlook.SSSafeMailItem")
                 safeMail.Item = myMailItem
                 If myDestFileExtension = ".msg" Then
-                    safeMail.Import(myDestFileName, 3)
+                    safeMail.Import(myDestFileName, Outlook.OlSaveAsType.olMSG)
                 ElseIf myDestFileExtension = ".eml" Then
-                    safeMail.Import(myDestFileName, 1024)
+                    safeMail.Import(myDestFileName, rdoSaveAsType.olRFC822)
                 ElseIf myDestFileExtension = ".tnef" Then
-                    safeMail.Import(myDestFileName, 1025)
+                    safeMail.Import(myDestFileName, rdoSaveAsType.olTNEF)
                 End If
                 ProcessInfo.AttachmentEmail = ProcessInfo.RdoSession.GetRDOObjectFromOutlookObject(myMailItem)
                 printed = PrintItemAttachment(ProcessInfo.AttachmentEmail, ProcessInfo.PrintEverything)
@@ -2275,14 +2275,14 @@ L0:     'Error
             Dim strPath As String
             strPath = YSUtil_GetUserTempFolder(useDocument)
 
-            lc_where = SE_ERR_SHARE
+            lc_where = 26
             For Icount = 0 To attachmentsCount - 1
-                lc_where = SE_ERR_DDETIMEOUT
+                lc_where = 28
                 myAttachment = attachments.Item(Icount)
-                lc_where = SE_ERR_DDEBUSY
+                lc_where = 30
                 If myAttachment.Type = Redemption.rdoAttachmentType.olOLE = False Then
 
-                    lc_where = SE_ERR_DLLNOTFOUND
+                    lc_where = 32
                     If myAttachment.FileName <> "" Then
                         futureFileName = myAttachment.FileName
                     Else
@@ -2398,7 +2398,7 @@ L0:     'Error
                             UCase(strExt) = "PPSX" Or UCase(strExt) = "PPSM" Or UCase(strExt) = "PPS" Or UCase(strExt) = "POT" Then
                             printOutlookMessage = PrintPPT(m_myOSpath)
                             ProcessInfo.HasBeenPrinted = True
-                            lc_where = SE_ERR_DLLNOTFOUND
+                            lc_where = 32
 
                         ElseIf UCase(strExt) = "PDF" Then
                             ProcessInfo.PrintFileName = m_myOSpath
