@@ -457,7 +457,7 @@ ErrorHandler:
                                 End If
                             End If
                             WriteToLog("YSItemEvent", "Checking 'mark email as read'")
-                            Dim speedMarkAsReadWantedInt As Integer = GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "MarkAsReadWanted", CStr(1))
+                            Dim speedMarkAsReadWantedInt As Integer = GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "MarkAsReadWanted", "1")
                             WriteToLog("YSItemEvent", "MarkAsReadWanted: " & CStr(speedMarkAsReadWantedInt))
                             ' Read state is left untouched when a read receipt was requested.
                             ' MarkAsReadWanted defaults to 1, and any nonzero value marks the item
@@ -577,7 +577,7 @@ ErrorHandler:
         Dim seconds As Integer
         i = 0
         Thread.Sleep(200)
-        seconds = CInt(GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "PauseForSeconds", CStr(0)))
+        seconds = CInt(GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "PauseForSeconds", "0"))
 
         Application.DoEvents()
         ' Each tick is 200 ms, so PauseForSeconds 3 gives 15 ticks, about 3 s after the first 0.2

@@ -236,9 +236,8 @@ Public Class CPrintItem
 
         If attachmentsCount > 0 Then
             lc_where = 24
-            Dim useDocument As Boolean = False
             Dim strPath As String
-            strPath = YSUtil_GetUserTempFolder(useDocument)
+            strPath = YSUtil_GetUserTempFolder(False)
 
             lc_where = 26
             For Icount = 0 To attachmentsCount - 1
@@ -512,8 +511,7 @@ Public Class CPrintItem
 L0:     'Error
         Dim myErrString As String = Err.Description
 
-        Dim useDocument1 As Boolean = False
-        Dim tempPath As String = YSUtil_GetUserTempFolder(useDocument1)
+        Dim tempPath As String = YSUtil_GetUserTempFolder(False)
         Dim msg As String = "Error occurred at line " & lc_where & ".  Reason: " & myErrString
         YSUtil_MsgBox(msg, MsgBoxResult.Ok, "AutoPrint.PrintItem")
         RestoreDefaultPrinter()
@@ -913,8 +911,7 @@ L0:
         End If
         oPL = Nothing
 
-        Dim useDocument6 As Boolean = False
-        Dim mySourceFile As String = YSUtil_GetUserTempFolder(useDocument6) & GetUniqueXMLFileName()     'Open the file for writing...
+        Dim mySourceFile As String = YSUtil_GetUserTempFolder(False) & GetUniqueXMLFileName()     'Open the file for writing...
 
         Dim myStreamWriter As New System.IO.StreamWriter(mySourceFile, False)
 
@@ -996,8 +993,7 @@ L0:     'Error
             YSUtil_MsgBox(msg, vbOKOnly, "AutoPrint.PrintItem")
         End If
         oPL = Nothing
-        Dim useDocument5 As Boolean = False
-        Dim mySourceFile As String = YSUtil_GetUserTempFolder(useDocument5) & GetUniqueXMLFileName()     'Open the file for writing...
+        Dim mySourceFile As String = YSUtil_GetUserTempFolder(False) & GetUniqueXMLFileName()     'Open the file for writing...
 
         Dim myStreamWriter As New System.IO.StreamWriter(mySourceFile, False)
 
@@ -1077,8 +1073,7 @@ L0:     'Error
                 PrintHelperRunning = "PrintHelperAtalasoft"
             End If
 
-            Dim useDocument1 As Boolean = False
-            mySourceFile = YSUtil_GetUserTempFolder(useDocument1) & GetUniqueXMLFileName()  'Open the file for writing...
+            mySourceFile = YSUtil_GetUserTempFolder(False) & GetUniqueXMLFileName()  'Open the file for writing...
 
             myStreamWriter = New System.IO.StreamWriter(mySourceFile, False)
 
@@ -1669,7 +1664,7 @@ L0:
 
             lc_where = 8
 
-            xlBook.PrintOutEx(, , CType(CopiesDefault, Object), Missing, CType(defaultPrinter, Object), Missing, CType(CollateDefault, Object), Missing, CType(False, Object))
+            xlBook.PrintOutEx(, , CopiesDefault, Missing, defaultPrinter, Missing, CollateDefault, Missing, False)
 
             lc_where = 10
 
@@ -1744,8 +1739,7 @@ L0:     'Error
             End If
             oPL = Nothing
 
-            Dim useDocument As Boolean = False
-            mySourceFile = YSUtil_GetUserTempFolder(useDocument) & GetUniqueXMLFileName() 'Open the file for writing...
+            mySourceFile = YSUtil_GetUserTempFolder(False) & GetUniqueXMLFileName() 'Open the file for writing...
             Dim myStreamWriter As New System.IO.StreamWriter(mySourceFile, False)
 
             myStreamWriter.WriteLine("<?xml version=""1.0"" encoding=""utf-8""?>")
@@ -1918,8 +1912,7 @@ L0:     'Error
         End If
         oPL = Nothing
 
-        Dim useDocument As Boolean = False
-        Dim mySourceFile As String = YSUtil_GetUserTempFolder(useDocument) & GetUniqueXMLFileName()   'Open the file for writing...
+        Dim mySourceFile As String = YSUtil_GetUserTempFolder(False) & GetUniqueXMLFileName()   'Open the file for writing...
 
         Dim myStreamWriter As New System.IO.StreamWriter(mySourceFile, False)
 
@@ -2271,9 +2264,8 @@ L0:     'Error
 
         If attachmentsCount > 0 Then
             lc_where = 24
-            Dim useDocument As Boolean = False
             Dim strPath As String
-            strPath = YSUtil_GetUserTempFolder(useDocument)
+            strPath = YSUtil_GetUserTempFolder(False)
 
             lc_where = 26
             For Icount = 0 To attachmentsCount - 1
@@ -2490,8 +2482,7 @@ L0:     'Error
 L0:     'Error
         Dim myErrString As String = Err.Description
 
-        Dim useDocument1 As Boolean = False
-        Dim tempPath As String = YSUtil_GetUserTempFolder(useDocument1)
+        Dim tempPath As String = YSUtil_GetUserTempFolder(False)
         Dim msg As String = "Error occurred at line " & lc_where & ".  Reason: " & myErrString
         YSUtil_MsgBox(msg, MsgBoxResult.Ok, "AutoPrint.PrintItemAttachment")
 
@@ -2520,7 +2511,7 @@ L0:     'Error
 
     End Function
     Private Function CheckPrintEmailWanted(ByRef safeItem As Object) As Boolean
-        CheckPrintEmailWanted = CBool(GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "PrintEmailWanted", CStr(False)))
+        CheckPrintEmailWanted = CBool(GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "PrintEmailWanted", "False"))
 
         If CheckPrintEmailWanted Then
             CheckPrintEmailWanted = CheckEmailFilters(safeItem)
@@ -2543,7 +2534,7 @@ L0:     'Error
         Dim PrintEmail As Boolean
         Dim lc_where As Integer = 2
 
-        If CBool(GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "FilterEnabled", CStr(False))) = False Then
+        If CBool(GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "FilterEnabled", "False")) = False Then
             PrintEmail = True
             'assume true if filters are off or changing to true if passing any opened filter.
         Else
@@ -2555,25 +2546,25 @@ L0:     'Error
             FilterSenderAddress = CBool(GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "FilterSenderAddressEnabled", "0"))
             FilterTo = CBool(GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "FilterToEnabled", "0"))
             lc_where = 4
-            If FilterSender = CBool("1") Then
+            If FilterSender = True Then
                 SenderText = GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "FilterSenderText", "")
             End If
 
-            If FilterSubject = CBool("1") Then
+            If FilterSubject = True Then
                 SubjectText = GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "FilterSubjectText", "")
             End If
 
-            If FilterSenderAddress = CBool("1") Then
+            If FilterSenderAddress = True Then
                 SenderAddressText = GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "FilterSenderAddressText", "")
             End If
 
-            If FilterTo = CBool("1") Then
+            If FilterTo = True Then
                 ToText = GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "FilterToText", "")
             End If
 
             'Sender Name Check Section
             lc_where = 6
-            If FilterSender = CBool("1") Then
+            If FilterSender = True Then
                 SenderName = safeItem.SenderName
                 If YSUtil_CompareFilter(SenderName, SenderText) <> 0 Then
                     PrintEmail = True
@@ -2584,7 +2575,7 @@ L0:     'Error
             lc_where = 8
             If PrintEmail = False Then
                 'Subject text...
-                If FilterSubject = CBool("1") Then
+                If FilterSubject = True Then
                     Dim SubjectCap As String
                     SubjectCap = safeItem.Subject
                     If YSUtil_CompareFilter(SubjectCap, SubjectText) <> 0 Then
@@ -2597,7 +2588,7 @@ L0:     'Error
             lc_where = 10
             If PrintEmail = False Then
                 'Sender address check
-                If FilterSenderAddress = CBool("1") Then
+                If FilterSenderAddress = True Then
                     Dim SMTPAddress As String = FetchSenderSMTPAddress(safeItem)
 
                     If YSUtil_CompareFilter(SMTPAddress, SenderAddressText) <> 0 Then
@@ -2610,7 +2601,7 @@ L0:     'Error
             lc_where = 12
             'Recipient
             If PrintEmail = False Then
-                If FilterTo = CBool("1") Then
+                If FilterTo = True Then
 
                     Dim i_Recips As Integer
                     Dim item As Object
@@ -2677,7 +2668,7 @@ L0:     'Error
         Dim RecipientSMTPAddress As String = ""
         Dim myAddrEntry As AddressEntry = safeRecip.AddressEntry
         If Not myAddrEntry Is Nothing Then
-            If myAddrEntry.Type = CStr("EX") Then
+            If myAddrEntry.Type = "EX" Then
                 Dim mapiProperties As CExtendedMAPIProperties = New CExtendedMAPIProperties()
                 RecipientSMTPAddress = mapiProperties.GetSMTPAddress(myAddrEntry)
                 mapiProperties = Nothing
@@ -2739,8 +2730,8 @@ L0:     'Error
 
         FileGet(num, file_txt)
         FileClose(num)
-        Dim asciiByteCount As Object = System.Text.Encoding.ASCII.GetByteCount(file_txt.Trim)
-        Dim utf8ByteCount As Object = System.Text.Encoding.UTF8.GetByteCount(file_txt.Trim)
+        Dim asciiByteCount As Integer = System.Text.Encoding.ASCII.GetByteCount(file_txt.Trim)
+        Dim utf8ByteCount As Integer = System.Text.Encoding.UTF8.GetByteCount(file_txt.Trim)
         If asciiByteCount <> utf8ByteCount Then Return True
 
         Return False

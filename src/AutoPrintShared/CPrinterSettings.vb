@@ -124,8 +124,8 @@ Error_Handler:
             printerSettings = New PrinterSettings
             ' GetSetting returns a string. The Boolean and Integer conversions throw on values
             ' that cannot convert, and that jumps to the error handler.
-            printerSettings.Collate = GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "Collate", CStr(False))
-            printerSettings.Copies = CInt(GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "NumberOfCopies", CStr(1)))
+            printerSettings.Collate = GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "Collate", "False")
+            printerSettings.Copies = CInt(GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "NumberOfCopies", "1"))
             pageSettings.PrinterSettings = printerSettings
         End If
 
@@ -206,8 +206,8 @@ Error_Handler:
         Dim printerSettings As PrinterSettings = pageSettings.PrinterSettings
         If printerSettings Is Nothing Then
             printerSettings = New PrinterSettings
-            printerSettings.Collate = GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "Collate", CStr(False))
-            printerSettings.Copies = CInt(GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "NumberOfCopies", CStr(1)))
+            printerSettings.Collate = GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "Collate", "False")
+            printerSettings.Copies = CInt(GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "NumberOfCopies", "1"))
             printerSettings.PrintFileName = "abc.txt"
             pageSettings.PrinterSettings = printerSettings
         End If
