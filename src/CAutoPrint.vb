@@ -70,7 +70,7 @@ Public Class CAutoPrint
     ' One session for every instance: CheckFolders checks the folders through a New CAutoPrint.
     Private Shared m_rdoSession As Redemption.RDOSession
 
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Terminate()
     End Sub
 
     Public ReadOnly Property Key() As String Implements ElnetoInterfaceEngine.IModuleAPI.Key
@@ -279,34 +279,34 @@ ErrorHandler:
         On Error GoTo ErrorHandler
 
         Dim i As Integer
-        Dim speedFoldCount As Integer = GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "FolderCount", "0")
+        Dim folderCount As Integer = GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "FolderCount", "0")
 
         ' Slots run from 0 to FolderCount-1. With FolderCount "2", FolderName0, FolderEntryId0 and
         ' so on are read, then the same keys ending in 1. A slot missing its name or entry ID is
         ' skipped.
-        For i = 0 To speedFoldCount - 1
-            Dim speedFolderName As String = GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "FolderName" & i, "Not Found")
-            If speedFolderName = "Not Found" Then
+        For i = 0 To folderCount - 1
+            Dim folderName As String = GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "FolderName" & i, "Not Found")
+            If folderName = "Not Found" Then
                 Continue For
             End If
-            Dim speedFolderEntryId As String = GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "FolderEntryId" & i, "Not Found")
-            Dim speedFolderStoreId As String = GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "FolderStoreId" & i, "Not Found")
-            Dim speedFolderFullPath As String = GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "FolderFullPath" & i, "Not Found")
+            Dim folderEntryId As String = GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "FolderEntryId" & i, "Not Found")
+            Dim folderStoreId As String = GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "FolderStoreId" & i, "Not Found")
+            Dim folderFullPath As String = GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "FolderFullPath" & i, "Not Found")
 
-            If speedFolderEntryId = "Not Found" Then
+            If folderEntryId = "Not Found" Then
                 Continue For
             End If
             Dim myFolder As CFolder = New CFolder
-            myFolder.Name = speedFolderName
-            myFolder.EntryId = speedFolderEntryId
-            myFolder.StoreId = speedFolderStoreId
+            myFolder.Name = folderName
+            myFolder.EntryId = folderEntryId
+            myFolder.StoreId = folderStoreId
             ' The stored full path re-resolves the folder. When it resolves to different IDs, the
             ' new EntryID and StoreID are written back into the same slot.
-            If Not speedFolderFullPath = "Not Found" Then
+            If Not folderFullPath = "Not Found" Then
                 Dim fixit As Boolean = False
                 Dim ch As CAutoPrint = New CAutoPrint
 
-                ch.CheckAndFixFolder(myFolder, fixit, speedFolderFullPath)
+                ch.CheckAndFixFolder(myFolder, fixit, folderFullPath)
 
                 If fixit Then
                     SaveSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "FolderEntryId" & i, myFolder.EntryId)
@@ -441,29 +441,29 @@ ErrorHandler:
                         Else
 
                             ' An empty value or "(none)" means no success category is applied.
-                            Dim speedPrintSucceedcategory As String = GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "PrintSuccessCategory", "(none)")
-                            WriteToLog("YSItemEvent", "MarkEmailCategoryValue: " & speedPrintSucceedcategory)
-                            If Not (speedPrintSucceedcategory = vbNullString Or speedPrintSucceedcategory = "(none)") Then
+                            Dim printSuccessCategory As String = GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "PrintSuccessCategory", "(none)")
+                            WriteToLog("YSItemEvent", "MarkEmailCategoryValue: " & printSuccessCategory)
+                            If Not (printSuccessCategory = vbNullString Or printSuccessCategory = "(none)") Then
                                 ' Appending "" turns a null Categories into an empty string so
                                 ' Contains can be called. Contains is a substring test, so a
                                 ' configured "Print" counts as present when the item has
                                 ' "Printed". The assignment replaces all existing categories with
                                 ' the single configured one.
-                                If Not (itemUnk.Categories & "").Contains(speedPrintSucceedcategory) Then
-                                    itemUnk.Categories = speedPrintSucceedcategory
+                                If Not (itemUnk.Categories & "").Contains(printSuccessCategory) Then
+                                    itemUnk.Categories = printSuccessCategory
                                     itemUnk.Save()
                                 Else
-                                    WriteToLog("PrintNow", "Category found : " & speedPrintSucceedcategory)
+                                    WriteToLog("PrintNow", "Category found : " & printSuccessCategory)
                                 End If
                             End If
                             WriteToLog("YSItemEvent", "Checking 'mark email as read'")
-                            Dim speedMarkAsReadWantedInt As Integer = GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "MarkAsReadWanted", "1")
-                            WriteToLog("YSItemEvent", "MarkAsReadWanted: " & CStr(speedMarkAsReadWantedInt))
+                            Dim markAsReadWanted As Integer = GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "MarkAsReadWanted", "1")
+                            WriteToLog("YSItemEvent", "MarkAsReadWanted: " & CStr(markAsReadWanted))
                             ' Read state is left untouched when a read receipt was requested.
                             ' MarkAsReadWanted defaults to 1, and any nonzero value marks the item
                             ' read.
                             If itemUnk.ReadReceiptRequested = False Then
-                                If speedMarkAsReadWantedInt Then
+                                If markAsReadWanted Then
                                     WriteToLog("YSItemEvent", "Setting email to 'Read'")
                                     itemUnk.UnRead = False
                                     itemUnk.Save()
@@ -539,7 +539,7 @@ errHandler:
 
     Private Function AdjustRegistryKey(ByRef olVersion As String, ByRef newValue As Integer) As Integer
         On Error GoTo ErrorHandler
-        Dim [long] As Integer
+        Dim currentValue As Integer
         Dim oReg As CRegistry
         Dim t As Integer
         Dim R As Integer
@@ -553,10 +553,10 @@ errHandler:
         R = oReg.OpenKey("Software\Microsoft\Office\" & olVer & ".0\Outlook\Printing", Microsoft.Win32.RegistryHive.CurrentUser, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
         If R = 0 Then
             t = 8
-            [long] = oReg.GetLong("Print Attachments", 0)
+            currentValue = oReg.GetLong("Print Attachments", 0)
             ' A new value is written only when it differs from the current "Print Attachments" value.
             ' The old value is returned, or 0 when the key cannot be opened.
-            If [long] <> newValue Then
+            If currentValue <> newValue Then
                 t = 10
                 R = oReg.PutLong("Print Attachments", newValue)
             End If
@@ -564,7 +564,7 @@ errHandler:
         t = 12
         oReg.CloseKey()
         oReg = Nothing
-        AdjustRegistryKey = [long]
+        AdjustRegistryKey = currentValue
         Exit Function
 ErrorHandler:
         CYSUtil.YSUtil_MsgBox("Error occurred at line " & t & ".  Reason: " & Err.Description, , "AutoPrint.AdjustRegistryKey")
@@ -882,18 +882,18 @@ ErrorHandler:
 
         FindInDrafts = Nothing
 
-        Dim theDrAF As Redemption.RDOFolder
-        theDrAF = myRDOSession.GetDefaultFolder(Redemption.rdoDefaultFolders.olFolderDrafts)
+        Dim theDrafts As Redemption.RDOFolder
+        theDrafts = myRDOSession.GetDefaultFolder(Redemption.rdoDefaultFolders.olFolderDrafts)
 
         Dim theItems As Redemption.RDOItems
-        theItems = theDrAF.Items
+        theItems = theDrafts.Items
 
         Dim lookingEmail As Redemption.RDOMail = Nothing
         Dim count As Integer
         ' The scan runs from the last item down, so the highest-index draft with exactly this
         ' subject wins. Nothing is returned when none matches.
         For count = theItems.Count To 1 Step -1
-            lookingEmail = theDrAF.Items.Item(count)
+            lookingEmail = theDrafts.Items.Item(count)
             If lookingEmail.Subject = subjectToLookFor Then
                 success = True
                 Exit For
@@ -906,14 +906,14 @@ ErrorHandler:
         End If
         lookingEmail = Nothing
         theItems = Nothing
-        theDrAF = Nothing
+        theDrafts = Nothing
         Exit Function
 
 ErrorHandler:
         CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, , "AutoPrint.FindInDrafts")
         lookingEmail = Nothing
         theItems = Nothing
-        theDrAF = Nothing
+        theDrafts = Nothing
         Exit Function
     End Function
 
@@ -922,11 +922,11 @@ ErrorHandler:
         ' Set before any work, so an empty FormsList or an error in the loop leaves the class
         ' allowed.
         MyAllowedMessageClass = True
-        Dim listOfForsm As String = GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "FormsList", "")
-        If listOfForsm <> vbNullString Then
+        Dim listOfForms As String = GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "FormsList", "")
+        If listOfForms <> vbNullString Then
             Dim myKeywordClass As CKeywords = New CKeywords
             myKeywordClass.KeywordListDelimiter = "; "
-            myKeywordClass.KeywordList = listOfForsm
+            myKeywordClass.KeywordList = listOfForms
 
             Dim count As Integer
             For count = 0 To myKeywordClass.PhraseCount - 1
@@ -980,18 +980,18 @@ ErrorHandler:
         If CYSUtil.OutlookTypeName(olEmail) = "MailItem" Or CYSUtil.OutlookTypeName(olEmail) = "PostItem" Then
             If Not ret Then
                 Dim pa As Outlook.PropertyAccessor = olEmail.PropertyAccessor
-                Dim [long] As Long = pa.GetProperty("http://schemas.microsoft.com/mapi/proptag/0x6E010003")
+                Dim securityFlags As Long = pa.GetProperty("http://schemas.microsoft.com/mapi/proptag/0x6E010003")
 
-                WriteToLog("IsItSigned", "Original flag value is: " & [long])
+                WriteToLog("IsItSigned", "Original flag value is: " & securityFlags)
                 ' Bit 1 (encrypted) or bit 2 (signed) decides the result here, and it overrides
                 ' the message-class check. For example, 1, 2 or 3 returns True, while 0 returns False.
-                If [long] And 1 Then
+                If securityFlags And 1 Then
 
                     WriteToLog("IsItSigned", "Encrypted: True")
 
                 End If
 
-                If [long] And 3 Then
+                If securityFlags And 3 Then
 
                     WriteToLog("IsItSigned", "Signed: True")
                     ret = True
@@ -1007,14 +1007,14 @@ ErrorHandler:
         ElseIf CYSUtil.OutlookTypeName(olEmail).StartsWith("RDO") Then
             ' For RDO objects this property decides the result even when the message class already
             ' matched above.
-            Dim [long] As Long = olEmail.Fields("http://schemas.microsoft.com/mapi/proptag/0x6E010003")
-            WriteToLog("IsItSignedRDO", "Original flag value is: " & [long])
-            If [long] And 1 Then
+            Dim securityFlags As Long = olEmail.Fields("http://schemas.microsoft.com/mapi/proptag/0x6E010003")
+            WriteToLog("IsItSignedRDO", "Original flag value is: " & securityFlags)
+            If securityFlags And 1 Then
                 WriteToLog("IsItSignedRDO", "Encrypted: True")
 
             End If
 
-            If [long] And 3 Then
+            If securityFlags And 3 Then
                 WriteToLog("IsItSignedRDO", "Signed: True")
 
                 ret = True
@@ -1105,7 +1105,7 @@ ErrorHandler:
             CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & e.Message, , "AutoPrint.DoPDFWork_1")
         End Try
     End Sub
-    Public Function CheckAndFixFolder(ByRef myFolder As CFolder, ByRef FitIt As Boolean, FullPath As String) As Boolean
+    Public Function CheckAndFixFolder(ByRef myFolder As CFolder, ByRef FixIt As Boolean, FullPath As String) As Boolean
         On Error GoTo ErrorHandler
         If m_rdoSession Is Nothing Then
             Exit Function
@@ -1120,7 +1120,7 @@ ErrorHandler:
             pathFolder = m_rdoSession.GetFolderFromPath(FullPath)
             If (pathFolder IsNot Nothing) Then
                 ' True is returned only when the path resolves and both IDs match. When the IDs
-                ' differ, myFolder is updated, FitIt is set and False is returned.
+                ' differ, myFolder is updated, FixIt is set and False is returned.
                 If pathFolder.EntryID = myFolder.EntryId And pathFolder.StoreID = myFolder.StoreId Then
                     WriteToLog("CheckAndFixFolder", "Folder " & FullPath & " found.")
                     Return True
@@ -1128,7 +1128,7 @@ ErrorHandler:
                 CYSUtil.YSUtil_MsgBox("Folder " & FullPath & " fixed.", , "AutoPrint.CheckAndFixFolder")
                 myFolder.EntryId = pathFolder.EntryID
                 myFolder.StoreId = pathFolder.StoreID
-                FitIt = True
+                FixIt = True
             End If
         Else
             pathFolder = Nothing

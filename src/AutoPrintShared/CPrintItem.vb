@@ -19,7 +19,7 @@ Public Class CPrintItem
         Dim WhatToPrintAttachmentsFilter As String
     End Structure
 
-    Public Structure PassProccesStut
+    Public Structure PassProcessStruct
         Dim TheOptions As Options 'What we want to print.
         Dim PrintFileName As String
         Dim Engine As IEngineAPI
@@ -35,7 +35,7 @@ Public Class CPrintItem
         Dim ErrorText As String
     End Structure   'These are things that get passed to the process from one to another
 
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Terminate()
         On Error Resume Next
         If Me.m_myWordApp IsNot Nothing Then
             If Me.m_myWordApp.Documents.Count = 0 Then
@@ -54,7 +54,7 @@ Public Class CPrintItem
         End If
     End Sub
     Public Sub Dispose()
-        Class_Terminate_Renamed()
+        Terminate()
     End Sub
 
     Private m_tempPath As String
@@ -75,7 +75,7 @@ Public Class CPrintItem
     Private m_printPDF As Object
     Public Const m_prefPageNumberPosition As String = "PageNumberPosition"
     Public Const m_prefPageNumberAlignment As String = "PageNumberAlignment"
-    Public ProcessInfo As New PassProccesStut
+    Public ProcessInfo As New PassProcessStruct
     Private m_originalDefaultPrinter As String
     Private m_myWordApp As Word.Application
     Private WithEvents m_ie As WebBrowser
@@ -100,10 +100,10 @@ Public Class CPrintItem
         Dim printWordDoc As Boolean
         Dim filecopy As String
         Dim x As Integer
-        Dim m_myOSpath As String
+        Dim attachmentPath As String
 
         Dim myDestFileName As String = String.Empty
-        Dim mySignatureString As String
+        Dim myBodyFormat As String
         Dim printOutlookMessage As Boolean
 
         'At this point we know if we need to capture the incoming stream (ProcessInfo.RDOMail) or not.
@@ -113,7 +113,7 @@ Public Class CPrintItem
 
         Dim lc_where As Integer
         lc_where = 1
-        mySignatureString = ""
+        myBodyFormat = ""
         printOutlookMessage = False
         If ProcessInfo.RDOMail Is Nothing Then
             Me.WriteToLog("PrintItem", "Print Candidate: Nothing")
@@ -206,12 +206,12 @@ Public Class CPrintItem
                     ProcessInfo.HasBeenPrinted = True
                 End If
 
-                mySignatureString = ProcessInfo.RDOMail.BodyFormat.ToString()
+                myBodyFormat = ProcessInfo.RDOMail.BodyFormat.ToString()
             End If
 
             If printOutlookMessage Then
                 lc_where = 14
-                WriteToLog("PrintItem", "Successfully printed email (with " & mySignatureString & " format)")
+                WriteToLog("PrintItem", "Successfully printed email (with " & myBodyFormat & " format)")
                 Pause(myDestFileName)
 
             Else
@@ -255,11 +255,11 @@ Public Class CPrintItem
                     futureFileName = GetAttachmentLeafName(futureFileName)
 
                     'This is the new proposed file name in the temp directory...
-                    m_myOSpath = strPath & futureFileName
+                    attachmentPath = strPath & futureFileName
 
                     lc_where = 34
-                    Dim iColon As Integer = InStrRev(m_myOSpath, ".")
-                    Dim myFileExt As String = Mid(m_myOSpath, iColon + 1)
+                    Dim iDot As Integer = InStrRev(attachmentPath, ".")
+                    Dim myFileExt As String = Mid(attachmentPath, iDot + 1)
                     Dim strExt As String = UCase(myFileExt)
 
                     Dim PrintAttachThisTime As Boolean
@@ -286,37 +286,37 @@ Public Class CPrintItem
                     WriteToLog("PrintItem", "Print Attachment: " & PrintAttachThisTime)
 
                     If PrintAttachThisTime Then
-                        m_myOSpath = strPath + futureFileName 'This is the path and name of the file for the attachment.
+                        attachmentPath = strPath + futureFileName 'This is the path and name of the file for the attachment.
 
                         'Now if it exists then we already have a Temp file with this name so lets get a different one...
-                        filecopy = m_myOSpath
+                        filecopy = attachmentPath
 
                         Do While Dir(filecopy) <> "" 'While File exists
 
                             Dim ourPosition As Integer
-                            ourPosition = InStrRev(m_myOSpath, ".")  'Find last . in path
+                            ourPosition = InStrRev(attachmentPath, ".")  'Find last . in path
                             If ourPosition = 0 Then
-                                filecopy = m_myOSpath & "-" & x 'Add a "-#" to the end of the file
+                                filecopy = attachmentPath & "-" & x 'Add a "-#" to the end of the file
                             Else
-                                Dim LeftString As String = Mid(m_myOSpath, 1, ourPosition - 1)
-                                Dim RightString As String = Mid(m_myOSpath, ourPosition, Len(m_myOSpath) - ourPosition + 1)
+                                Dim LeftString As String = Mid(attachmentPath, 1, ourPosition - 1)
+                                Dim RightString As String = Mid(attachmentPath, ourPosition, Len(attachmentPath) - ourPosition + 1)
                                 filecopy = LeftString & "-" & x & RightString  'Add "-x" before file extension
                             End If
                             x = x + 1 'Hopefully we never get to 9999 of these in the temp directory folder....
                         Loop
 
-                        m_myOSpath = filecopy 'Lets assume we will save it to a file no matter what.....
+                        attachmentPath = filecopy 'Lets assume we will save it to a file no matter what.....
 
-                        myAttachment.SaveAsFile(m_myOSpath) 'Save the attachment in the temp directory..
+                        myAttachment.SaveAsFile(attachmentPath) 'Save the attachment in the temp directory..
 
                         lc_where = 36
                         printWordDoc = True
-                        WriteToLog("CheckEmailFilters", "Printing attachment " & Icount & ": " & m_myOSpath)
+                        WriteToLog("CheckEmailFilters", "Printing attachment " & Icount & ": " & attachmentPath)
 
                         'THIS IS WHERE WE PRINT THE IMAGE AS OPPOSED TO AN ATTACHMENT
                         If IsImage(strExt) Then 'we have an image
                             lc_where = 38
-                            printOutlookMessage = PrintImage(m_myOSpath)
+                            printOutlookMessage = PrintImage(attachmentPath)
                             ProcessInfo.HasBeenPrinted = True
                             If printOutlookMessage Then
                                 WriteToLog("CheckEmailFilters", "Successfully submitted " & strExt & " print job")
@@ -329,11 +329,11 @@ Public Class CPrintItem
                             If iPrintWithOutlookSetting = 0 Then
 
                                 'We do not use Outlook to print the mail item.
-                                printOutlookMessage = PrintDOC(m_myOSpath, False, "")
+                                printOutlookMessage = PrintDOC(attachmentPath, False, "")
                                 ProcessInfo.HasBeenPrinted = printOutlookMessage
                                 If Not printOutlookMessage Then
                                     WriteToLog("PrintItem", "Retry Print")
-                                    printOutlookMessage = PrintDOC(m_myOSpath, False, "")
+                                    printOutlookMessage = PrintDOC(attachmentPath, False, "")
                                     ProcessInfo.HasBeenPrinted = printOutlookMessage
                                     If Not printOutlookMessage Then
                                         WriteToLog("PrintItem", "Retry Print Error")
@@ -342,7 +342,7 @@ Public Class CPrintItem
                             Else
 
                                 'We use Outlook to print the HTML body now.
-                                printOutlookMessage = PrintHTML(m_myOSpath)
+                                printOutlookMessage = PrintHTML(attachmentPath)
                                 ProcessInfo.HasBeenPrinted = printOutlookMessage
 
                             End If
@@ -354,11 +354,11 @@ Public Class CPrintItem
 
                                 If UCase(strExt) = "DAT" Then
 
-                                    If GetFileTextUnicode(m_myOSpath) = False Then
-                                        printOutlookMessage = PrintDOC(m_myOSpath, False, "")
+                                    If GetFileTextUnicode(attachmentPath) = False Then
+                                        printOutlookMessage = PrintDOC(attachmentPath, False, "")
                                         If Not printOutlookMessage Then   'Try again..
                                             WriteToLog("PrintItem", "Retry Print")
-                                            printOutlookMessage = PrintDOC(m_myOSpath, False, "")
+                                            printOutlookMessage = PrintDOC(attachmentPath, False, "")
                                             If Not printOutlookMessage Then
                                                 WriteToLog("PrintItem", "Retry Print Error")
                                                 ProcessInfo.HasBeenPrinted = False
@@ -374,10 +374,10 @@ Public Class CPrintItem
                                     End If
                                 Else
 
-                                    printOutlookMessage = PrintDOC(m_myOSpath, False, "")
+                                    printOutlookMessage = PrintDOC(attachmentPath, False, "")
                                     If Not printOutlookMessage Then   'Try again..
                                         WriteToLog("PrintItem", "Retry Print")
-                                        printOutlookMessage = PrintDOC(m_myOSpath, False, "")
+                                        printOutlookMessage = PrintDOC(attachmentPath, False, "")
                                         If Not printOutlookMessage Then
                                             WriteToLog("PrintItem", "Retry Print Error")
                                             ProcessInfo.HasBeenPrinted = False
@@ -391,26 +391,26 @@ Public Class CPrintItem
                                 End If
                             Else
                                 If UCase(strExt) = "XLS" Or UCase(strExt) = "CSV" Or UCase(strExt) = "XLSM" Or UCase(strExt) = "XLSX" Or UCase(strExt) = "XLTX" Or UCase(strExt) = "XLTM" Then   'Print XLS
-                                    printOutlookMessage = PrintXLS(m_myOSpath)
+                                    printOutlookMessage = PrintXLS(attachmentPath)
                                     ProcessInfo.HasBeenPrinted = printOutlookMessage
                                 Else
                                     If UCase(strExt) = "PPT" Or UCase(strExt) = "PPTX" Or UCase(strExt) = "PPTM" Or UCase(strExt) = "POTX" Or UCase(strExt) = "POTM" Or UCase(strExt) = "PPAM" Or _
                                         UCase(strExt) = "PPSX" Or UCase(strExt) = "PPSM" Or UCase(strExt) = "PPS" Or UCase(strExt) = "POT" Then   'Print PowerPoint PPT
-                                        printOutlookMessage = PrintPPT(m_myOSpath)
+                                        printOutlookMessage = PrintPPT(attachmentPath)
                                         ProcessInfo.HasBeenPrinted = True
                                         lc_where = 32
                                     Else
                                         If UCase(strExt) = "PDF" Then
-                                            ProcessInfo.PrintFileName = m_myOSpath
+                                            ProcessInfo.PrintFileName = attachmentPath
                                             printOutlookMessage = PrintPDF()
                                             ProcessInfo.HasBeenPrinted = True
                                         Else
                                             If UCase(strExt) = "PUB" Then   'Print Publisher
-                                                printOutlookMessage = PrintPub(m_myOSpath)
+                                                printOutlookMessage = PrintPub(attachmentPath)
                                                 ProcessInfo.HasBeenPrinted = True
                                             Else
                                                 If UCase(strExt) = "ZIP" Then   'Print a zip file.
-                                                    printOutlookMessage = PrintZip(m_myOSpath, ProcessInfo.PrintEverything)
+                                                    printOutlookMessage = PrintZip(attachmentPath, ProcessInfo.PrintEverything)
                                                 Else
                                                     If UCase(strExt) = "MSG" Or UCase(strExt) = "EML" Or UCase(strExt) = "TNEF" Then
                                                         'Create a new email to host the embedded email
@@ -421,11 +421,11 @@ Public Class CPrintItem
 
                                                         Select Case UCase(strExt)
                                                             Case "MSG"
-                                                                newEmail.Import(m_myOSpath, Outlook.OlSaveAsType.olMSG)
+                                                                newEmail.Import(attachmentPath, Outlook.OlSaveAsType.olMSG)
                                                             Case "EML"
-                                                                newEmail.Import(m_myOSpath, rdoSaveAsType.olRFC822)
+                                                                newEmail.Import(attachmentPath, rdoSaveAsType.olRFC822)
                                                             Case "TNEF"
-                                                                newEmail.Import(m_myOSpath, rdoSaveAsType.olTNEF)
+                                                                newEmail.Import(attachmentPath, rdoSaveAsType.olTNEF)
                                                         End Select
 
                                                         lc_where = 48
@@ -443,23 +443,23 @@ Public Class CPrintItem
 
                                                     Else    'We will assume that it is something we can print with the default print verb...
                                                         lc_where = 50
-                                                        WriteToLog("CheckEmailFilters", "Printing attachment with default selection at " & m_myOSpath)
-                                                        WaitForFile(m_myOSpath, "AutoPrint", "Auto Print")
+                                                        WriteToLog("CheckEmailFilters", "Printing attachment with default selection at " & attachmentPath)
+                                                        WaitForFile(attachmentPath, "AutoPrint", "Auto Print")
 
                                                         Const strError As String = "Error occurred.  Reason: "
 
                                                         Dim myResult As Integer
 
                                                         'Returns a value greater than 32 if successful
-                                                        myResult = SafeNativeMethods.ShellExecute(0, "print", m_myOSpath, "", "", vbHide)
+                                                        myResult = SafeNativeMethods.ShellExecute(0, "print", attachmentPath, "", "", vbHide)
 
-                                                        Dim myalias As String
+                                                        Dim errorMessage As String
 
                                                         'This is one of those error returns...
                                                         If myResult <= 32 Then
-                                                            myalias = strError & GetFileError(myResult) & vbNewLine & _
-                                                            "Operating on file: " & m_myOSpath
-                                                            YSUtil_MsgBox(myalias, vbOKOnly, "AutoPrint.CheckEmailFilters")
+                                                            errorMessage = strError & GetFileError(myResult) & vbNewLine & _
+                                                            "Operating on file: " & attachmentPath
+                                                            YSUtil_MsgBox(errorMessage, vbOKOnly, "AutoPrint.CheckEmailFilters")
                                                         Else
                                                             printOutlookMessage = True
                                                             WriteToLog("CheckEmailFilters", "Successfully submitted " & strExt & " print job")
@@ -480,7 +480,7 @@ Public Class CPrintItem
                             'and if the print of this attachment failed (e.g. file type not supported, application not present on the computer),
                             'This method will return false, and the attachment item will not be deleted (tagged as print processed),
                             'so it may be deleted or printed manually from outlook by the user.
-                            WriteToLog("CheckEmailFilters", "Skipping File: " & m_myOSpath)
+                            WriteToLog("CheckEmailFilters", "Skipping File: " & attachmentPath)
                             YSUtil_DestroyComObject(myAttachment)
                             myAttachment = Nothing
                             Continue For
@@ -707,38 +707,38 @@ L0:     'error
     End Function
 
     Private Function GetFileError(ByVal result As Integer)
-        Dim myAlias As String
+        Dim errorMessage As String
 
         Select Case result
             Case SE_ERR_FNF
-                myAlias = "File not found"
+                errorMessage = "File not found"
             Case SE_ERR_PNF
-                myAlias = "Path not found"
+                errorMessage = "Path not found"
             Case SE_ERR_ACCESSDENIED
-                myAlias = "Access Denied"
+                errorMessage = "Access Denied"
             Case SE_ERR_OOM
-                myAlias = "Out of memory"
+                errorMessage = "Out of memory"
             Case SE_ERR_DLLNOTFOUND
-                myAlias = "DLL not found"
+                errorMessage = "DLL not found"
             Case SE_ERR_SHARE
-                myAlias = "A sharing violation occurred"
+                errorMessage = "A sharing violation occurred"
             Case SE_ERR_ASSOCINCOMPLETE
-                myAlias = "Incomplete or invalid file association"
+                errorMessage = "Incomplete or invalid file association"
             Case SE_ERR_DDETIMEOUT
-                myAlias = "DDE Time out"
+                errorMessage = "DDE Time out"
             Case SE_ERR_DDEFAIL
-                myAlias = "DDE transaction failed"
+                errorMessage = "DDE transaction failed"
             Case SE_ERR_DDEBUSY
-                myAlias = "DDE busy"
+                errorMessage = "DDE busy"
             Case SE_ERR_NOASSOC
-                myAlias = "No association for file extension"
+                errorMessage = "No association for file extension"
             Case ERROR_BAD_FORMAT
-                myAlias = "Invalid EXE file or error in EXE image"
+                errorMessage = "Invalid EXE file or error in EXE image"
             Case Else
-                myAlias = "Unknown error: " & CStr(result)
+                errorMessage = "Unknown error: " & CStr(result)
         End Select
 
-        Return myAlias
+        Return errorMessage
     End Function
 
     Private Function CheckPrintAttachmentsWanted(ByVal fileExt As String) As Boolean
@@ -923,8 +923,8 @@ L0:
         Dim mySetting As String = GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "PrintStyle", "BuiltIn")
         myStreamWriter.WriteLine("<PrintStyle>" & mySetting & "</PrintStyle>")
 
-        Dim pdfDdpi As String = GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "PDF_DPI", "200")
-        myStreamWriter.WriteLine("<PDF_DPI>" & pdfDdpi & "</PDF_DPI>")
+        Dim pdfDpi As String = GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "PDF_DPI", "200")
+        myStreamWriter.WriteLine("<PDF_DPI>" & pdfDpi & "</PDF_DPI>")
 
         myStreamWriter.WriteLine("<Password></Password>")
         WriteToLog("PrintItem", "New strPath: " & myLongFileName)
@@ -1006,8 +1006,8 @@ L0:     'Error
         Dim mySetting As String = GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "PrintStyle", "BuiltIn")
         myStreamWriter.WriteLine("<PrintStyle>" & mySetting & "</PrintStyle>")
 
-        Dim pdfDdpi As String = GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "PDF_DPI", "200")
-        myStreamWriter.WriteLine("<PDF_DPI>" & pdfDdpi & "</PDF_DPI>")
+        Dim pdfDpi As String = GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "PDF_DPI", "200")
+        myStreamWriter.WriteLine("<PDF_DPI>" & pdfDpi & "</PDF_DPI>")
 
         myStreamWriter.WriteLine("<Password></Password>")
         Dim escapedFileName As String = ProcessInfo.PrintFileName.Replace("&", "&amp;") ' 5.6 update filename incoreporter a ‘&’ karacter
@@ -1084,8 +1084,8 @@ L0:     'Error
 
             myStreamWriter.WriteLine("<PrintStyle>" & mySetting & "</PrintStyle>")  'This is where we switch the print driver if this fails!
 
-            pdfDdpi = GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "PDF_DPI", "200")
-            myStreamWriter.WriteLine("<PDF_DPI>" & pdfDdpi & "</PDF_DPI>")
+            pdfDpi = GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "PDF_DPI", "200")
+            myStreamWriter.WriteLine("<PDF_DPI>" & pdfDpi & "</PDF_DPI>")
             myStreamWriter.WriteLine("<Password></Password>")
 
             escapedFileName = ProcessInfo.PrintFileName.Replace("&", "&amp;") ' 5.6 update filename incoreporter a ‘&’ karacter
@@ -2155,16 +2155,16 @@ L0:     'Error
         Dim futureFileName As String
         Dim printWordDoc As Boolean
         Dim filecopy As String
-        Dim m_myOSpath As String
+        Dim attachmentPath As String
         Dim myDestFileName As String = String.Empty
-        Dim mySignatureString As String
+        Dim myBodyFormat As String
         Dim printOutlookMessage As Boolean
 
         On Error GoTo L0
 
         Dim lc_where As Integer
         lc_where = 1
-        mySignatureString = ""
+        myBodyFormat = ""
         printOutlookMessage = False
         PrintItemAttachment = False
         If myRDOEmail Is Nothing Then
@@ -2238,12 +2238,12 @@ L0:     'Error
                     ProcessInfo.HasBeenPrinted = True
                 End If
 
-                mySignatureString = myRDOEmail.BodyFormat.ToString()
+                myBodyFormat = myRDOEmail.BodyFormat.ToString()
             End If
 
             If printOutlookMessage Then
                 lc_where = 14
-                WriteToLog("PrintItem", "Successfully printed email (with " & mySignatureString & " format)")
+                WriteToLog("PrintItem", "Successfully printed email (with " & myBodyFormat & " format)")
                 Pause(myDestFileName)
             Else
                 PrintItemAttachment = False
@@ -2282,11 +2282,11 @@ L0:     'Error
                     End If
                     futureFileName = GetAttachmentLeafName(futureFileName)
 
-                    m_myOSpath = strPath & futureFileName
+                    attachmentPath = strPath & futureFileName
 
                     lc_where = 34
-                    Dim iColon As Integer = InStrRev(m_myOSpath, ".")
-                    Dim myFileExt As String = Mid(m_myOSpath, iColon + 1)
+                    Dim iDot As Integer = InStrRev(attachmentPath, ".")
+                    Dim myFileExt As String = Mid(attachmentPath, iDot + 1)
                     Dim strExt As String = UCase(myFileExt)
 
                     Dim PrintAttachThisTime As Boolean
@@ -2311,35 +2311,35 @@ L0:     'Error
                     WriteToLog("PrintItem", "Print Attachment: " & PrintAttachThisTime)
 
                     If PrintAttachThisTime Then
-                        m_myOSpath = strPath + futureFileName
+                        attachmentPath = strPath + futureFileName
 
                         'If it exists then we already have a Temp file with this name so lets get a different one...
-                        filecopy = m_myOSpath
+                        filecopy = attachmentPath
 
                         Do While Dir(filecopy) <> ""
                             Dim ourPosition As Integer
-                            ourPosition = InStrRev(m_myOSpath, ".")
+                            ourPosition = InStrRev(attachmentPath, ".")
                             If ourPosition = 0 Then
-                                filecopy = m_myOSpath & "-" & x
+                                filecopy = attachmentPath & "-" & x
                             Else
-                                Dim LeftString As String = Mid(m_myOSpath, 1, ourPosition - 1)
-                                Dim RightString As String = Mid(m_myOSpath, ourPosition, Len(m_myOSpath) - ourPosition + 1)
+                                Dim LeftString As String = Mid(attachmentPath, 1, ourPosition - 1)
+                                Dim RightString As String = Mid(attachmentPath, ourPosition, Len(attachmentPath) - ourPosition + 1)
                                 filecopy = LeftString & "-" & x & RightString
                             End If
                             x = x + 1
                         Loop
 
-                        m_myOSpath = filecopy
+                        attachmentPath = filecopy
 
-                        myAttachment.SaveAsFile(m_myOSpath)
+                        myAttachment.SaveAsFile(attachmentPath)
 
                         lc_where = 36
                         printWordDoc = True
-                        WriteToLog("CheckEmailFilters", "Printing attachment " & Icount & ": " & m_myOSpath)
+                        WriteToLog("CheckEmailFilters", "Printing attachment " & Icount & ": " & attachmentPath)
 
                         If IsImage(strExt) Then
                             lc_where = 38
-                            printOutlookMessage = PrintImage(m_myOSpath)
+                            printOutlookMessage = PrintImage(attachmentPath)
                             ProcessInfo.HasBeenPrinted = True
                             If printOutlookMessage Then
                                 WriteToLog("CheckEmailFilters", "Successfully submitted " & strExt & " print job")
@@ -2349,10 +2349,10 @@ L0:     'Error
                             lc_where = 40
                             Dim iPrintWithOutlookSetting As Integer = GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "PrintWithOutlook", 0)
                             If iPrintWithOutlookSetting = 0 Then
-                                printOutlookMessage = PrintDOC(m_myOSpath, False, "")
+                                printOutlookMessage = PrintDOC(attachmentPath, False, "")
                                 If Not printOutlookMessage Then
                                     WriteToLog("PrintItem", "Retry Print")
-                                    printOutlookMessage = PrintDOC(m_myOSpath, False, "")
+                                    printOutlookMessage = PrintDOC(attachmentPath, False, "")
                                     If Not printOutlookMessage Then
                                         WriteToLog("PrintItem", "Retry Print Error")
                                         ProcessInfo.HasBeenPrinted = False
@@ -2363,15 +2363,15 @@ L0:     'Error
                                     ProcessInfo.HasBeenPrinted = True
                                 End If
                             Else
-                                printOutlookMessage = PrintHTML(m_myOSpath)
+                                printOutlookMessage = PrintHTML(attachmentPath)
                                 ProcessInfo.HasBeenPrinted = True
                             End If
 
                         ElseIf UCase(strExt) = "DOC" Or UCase(strExt) = "DOCM" Or UCase(strExt) = "DOCX" Or UCase(strExt) = "DOTX" Or UCase(strExt) = "DOT" Or UCase(strExt) = "RTF" Or UCase(strExt) = "DOTM" Then
-                            printOutlookMessage = PrintDOC(m_myOSpath, False, "")
+                            printOutlookMessage = PrintDOC(attachmentPath, False, "")
                             If Not printOutlookMessage Then
                                 WriteToLog("PrintItem", "Retry Print")
-                                printOutlookMessage = PrintDOC(m_myOSpath, False, "")
+                                printOutlookMessage = PrintDOC(attachmentPath, False, "")
                                 If Not printOutlookMessage Then
                                     WriteToLog("PrintItem", "Retry Print Error")
                                     ProcessInfo.HasBeenPrinted = False
@@ -2383,26 +2383,26 @@ L0:     'Error
                             End If
 
                         ElseIf UCase(strExt) = "XLS" Or UCase(strExt) = "CSV" Or UCase(strExt) = "XLSM" Or UCase(strExt) = "XLSX" Or UCase(strExt) = "XLTX" Or UCase(strExt) = "XLTM" Then
-                            printOutlookMessage = PrintXLS(m_myOSpath)
+                            printOutlookMessage = PrintXLS(attachmentPath)
                             ProcessInfo.HasBeenPrinted = True
 
                         ElseIf UCase(strExt) = "PPT" Or UCase(strExt) = "PPTX" Or UCase(strExt) = "PPTM" Or UCase(strExt) = "POTX" Or UCase(strExt) = "POTM" Or UCase(strExt) = "PPAM" Or _
                             UCase(strExt) = "PPSX" Or UCase(strExt) = "PPSM" Or UCase(strExt) = "PPS" Or UCase(strExt) = "POT" Then
-                            printOutlookMessage = PrintPPT(m_myOSpath)
+                            printOutlookMessage = PrintPPT(attachmentPath)
                             ProcessInfo.HasBeenPrinted = True
                             lc_where = 32
 
                         ElseIf UCase(strExt) = "PDF" Then
-                            ProcessInfo.PrintFileName = m_myOSpath
+                            ProcessInfo.PrintFileName = attachmentPath
                             printOutlookMessage = PrintPDF()
                             ProcessInfo.HasBeenPrinted = True
 
                         ElseIf UCase(strExt) = "PUB" Then
-                            printOutlookMessage = PrintPub(m_myOSpath)
+                            printOutlookMessage = PrintPub(attachmentPath)
                             ProcessInfo.HasBeenPrinted = True
 
                         ElseIf UCase(strExt) = "ZIP" Then
-                            printOutlookMessage = PrintZip(m_myOSpath, printEverything)
+                            printOutlookMessage = PrintZip(attachmentPath, printEverything)
 
                         ElseIf UCase(strExt) = "MSG" Or UCase(strExt) = "EML" Or UCase(strExt) = "TNEF" Then
                             'Create a new email to host the embedded email
@@ -2413,11 +2413,11 @@ L0:     'Error
 
                             Select Case UCase(strExt)
                                 Case "MSG"
-                                    newEmail.Import(m_myOSpath, Outlook.OlSaveAsType.olMSG)
+                                    newEmail.Import(attachmentPath, Outlook.OlSaveAsType.olMSG)
                                 Case "EML"
-                                    newEmail.Import(m_myOSpath, rdoSaveAsType.olRFC822)
+                                    newEmail.Import(attachmentPath, rdoSaveAsType.olRFC822)
                                 Case "TNEF"
-                                    newEmail.Import(m_myOSpath, rdoSaveAsType.olTNEF)
+                                    newEmail.Import(attachmentPath, rdoSaveAsType.olTNEF)
                             End Select
 
                             lc_where = 48
@@ -2434,18 +2434,18 @@ L0:     'Error
 
                         Else    'We will assume that it is something we can print with the default print verb...
                             lc_where = 50
-                            WriteToLog("CheckEmailFilters", "Printing attachment with default selection at " & m_myOSpath)
-                            WaitForFile(m_myOSpath, "AutoPrint", "Auto Print")
+                            WriteToLog("CheckEmailFilters", "Printing attachment with default selection at " & attachmentPath)
+                            WaitForFile(attachmentPath, "AutoPrint", "Auto Print")
 
                             Dim myResult As Integer
 
                             'Returns a value greater than 32 if successful
-                            myResult = SafeNativeMethods.ShellExecute(0, "print", m_myOSpath, "", "", vbHide)
+                            myResult = SafeNativeMethods.ShellExecute(0, "print", attachmentPath, "", "", vbHide)
 
                             If myResult <= 32 Then
-                                Dim myalias As String = "Error occurred.  Reason: " & GetFileError(myResult) & vbNewLine & _
-                                    "Operating on file: " & m_myOSpath
-                                YSUtil_MsgBox(myalias, vbOKOnly, "AutoPrint.CheckEmailFilters")
+                                Dim errorMessage As String = "Error occurred.  Reason: " & GetFileError(myResult) & vbNewLine & _
+                                    "Operating on file: " & attachmentPath
+                                YSUtil_MsgBox(errorMessage, vbOKOnly, "AutoPrint.CheckEmailFilters")
                             Else
                                 printOutlookMessage = True
                                 WriteToLog("CheckEmailFilters", "Successfully submitted " & strExt & " print job")
@@ -2454,7 +2454,7 @@ L0:     'Error
 
                         If printOutlookMessage = False Then
                             lc_where = 51
-                            WriteToLog("CheckEmailFilters", "Skipping File: " & m_myOSpath)
+                            WriteToLog("CheckEmailFilters", "Skipping File: " & attachmentPath)
                             YSUtil_DestroyComObject(myAttachment)
                             myAttachment = Nothing
                             Continue For

@@ -130,18 +130,18 @@ Error_Handler:
         End If
 
         iWhere = 6
-        Dim pageve As New PageSetupDialog
-        pageve.PageSettings = pageSettings
-        pageve.PrinterSettings = printerSettings
-        pageve.EnableMetric = True
-        pageve.AllowMargins = True
-        pageve.AllowOrientation = True
-        pageve.AllowPaper = True
+        Dim pageSetupDialog As New PageSetupDialog
+        pageSetupDialog.PageSettings = pageSettings
+        pageSetupDialog.PrinterSettings = printerSettings
+        pageSetupDialog.EnableMetric = True
+        pageSetupDialog.AllowMargins = True
+        pageSetupDialog.AllowOrientation = True
+        pageSetupDialog.AllowPaper = True
         ' The printer is fixed by the file name chosen above, so it cannot be changed here.
-        pageve.AllowPrinter = False
-        pageve.ShowNetwork = True
+        pageSetupDialog.AllowPrinter = False
+        pageSetupDialog.ShowNetwork = True
 
-        Dim result As DialogResult = pageve.ShowDialog
+        Dim result As DialogResult = pageSetupDialog.ShowDialog
 
         iWhere = 8
         ' Only OK writes the file. Cancel leaves any saved settings as they were.
@@ -256,23 +256,23 @@ Error_Handler:
         On Error GoTo ErrorHandler
         Dim page As New PageSettings
         Dim mySerial As New System.Xml.Serialization.XmlSerializer(page.GetType)
-        Dim sr_Renamed As StreamReader
+        Dim sr As StreamReader
 
         ' The file is read in its detected encoding so that StripUnicodeCharacters can write it
         ' back the same way.
         Dim enc_Known As System.Text.Encoding = YSUtil_GetFileEncoding(myPageSettingsFile)
 
-        sr_Renamed = New StreamReader(myPageSettingsFile, enc_Known)
-        page = TryCast(mySerial.Deserialize(sr_Renamed), PageSettings)
-        sr_Renamed.Close()
+        sr = New StreamReader(myPageSettingsFile, enc_Known)
+        page = TryCast(mySerial.Deserialize(sr), PageSettings)
+        sr.Close()
         Return page
 ErrorHandler:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrint.ReadMyPageSettings")
         Err.Clear()
-        If sr_Renamed IsNot Nothing Then
-            sr_Renamed.Close()
-            sr_Renamed.Dispose()
-            sr_Renamed = Nothing
+        If sr IsNot Nothing Then
+            sr.Close()
+            sr.Dispose()
+            sr = Nothing
         End If
     End Function
 
@@ -282,28 +282,28 @@ ErrorHandler:
     ''' </summary>
     Private Function StripUnicodeCharacters(ByVal myPageSettingsFile As String) As Boolean
         On Error GoTo ErrorHandler
-        Dim sr_Renamed As StreamReader
-        Dim sw_Renamed As StreamWriter
+        Dim sr As StreamReader
+        Dim sw As StreamWriter
         Dim blnAppend As Boolean
         Dim strTemp As String
         Dim iWhere As Integer = 4
         Dim enc_Known As System.Text.Encoding = YSUtil_GetFileEncoding(myPageSettingsFile)
 
-        sr_Renamed = New StreamReader(myPageSettingsFile, enc_Known)
-        strTemp = sr_Renamed.ReadToEnd()
-        sr_Renamed.Close()
-        sr_Renamed.Dispose()
-        sr_Renamed = Nothing
+        sr = New StreamReader(myPageSettingsFile, enc_Known)
+        strTemp = sr.ReadToEnd()
+        sr.Close()
+        sr.Dispose()
+        sr = Nothing
         iWhere = 6
         strTemp = RemoveUnicode(strTemp)
         iWhere = 8
         blnAppend = False
-        sw_Renamed = New StreamWriter(myPageSettingsFile, blnAppend, enc_Known)
-        sw_Renamed.Write(strTemp)
-        sw_Renamed.Flush()
-        sw_Renamed.Close()
-        sw_Renamed.Dispose()
-        sw_Renamed = Nothing
+        sw = New StreamWriter(myPageSettingsFile, blnAppend, enc_Known)
+        sw.Write(strTemp)
+        sw.Flush()
+        sw.Close()
+        sw.Dispose()
+        sw = Nothing
         Return True
 ErrorHandler:
         YSUtil_MsgBox("Error occurred at line " & iWhere & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrint.StripUnicodeCharacters")
