@@ -1010,7 +1010,7 @@ L0:     'Error
         myStreamWriter.WriteLine("<PDF_DPI>" & pdfDpi & "</PDF_DPI>")
 
         myStreamWriter.WriteLine("<Password></Password>")
-        Dim escapedFileName As String = ProcessInfo.PrintFileName.Replace("&", "&amp;") ' 5.6 update filename incoreporter a ‘&’ karacter
+        Dim escapedFileName As String = ProcessInfo.PrintFileName.Replace("&", "&amp;") ' 5.6 update: a file name may hold an '&'
         WriteToLog("PrintItem", "New strPath: " & escapedFileName)
         myStreamWriter.WriteLine("<FileToPrint>CDATA[" & escapedFileName & "]</FileToPrint>")    'Doesn't matter which path this is...
 
@@ -1088,7 +1088,7 @@ L0:     'Error
             myStreamWriter.WriteLine("<PDF_DPI>" & pdfDpi & "</PDF_DPI>")
             myStreamWriter.WriteLine("<Password></Password>")
 
-            escapedFileName = ProcessInfo.PrintFileName.Replace("&", "&amp;") ' 5.6 update filename incoreporter a ‘&’ karacter
+            escapedFileName = ProcessInfo.PrintFileName.Replace("&", "&amp;") ' 5.6 update: a file name may hold an '&'
             WriteToLog("PrintItem", "New strPath: " & escapedFileName)
             'Doesn't matter which path this is...
             myStreamWriter.WriteLine("<FileToPrint>CDATA[" & escapedFileName & "]</FileToPrint>")
@@ -1753,7 +1753,7 @@ L0:     'Error
             WriteToLog("PrintItem", "New strPath: " & strPath)
             myStreamWriter.WriteLine("<PDF_DPI>300</PDF_DPI>")
             myStreamWriter.WriteLine("<Password></Password>")
-            Dim escapedPath As String = strPath.Replace("&", "&amp;") ' 5.6 update filename incoreporter a ‘&’ karacter
+            Dim escapedPath As String = strPath.Replace("&", "&amp;") ' 5.6 update: a file name may hold an '&'
 
             myStreamWriter.WriteLine("<FileToPrint>CDATA[" & escapedPath & "]</FileToPrint>")   'Doesn't matter which path this is...
             myStreamWriter.WriteLine("</PrinterRequest>")
