@@ -6,12 +6,12 @@ Imports AutoPrint.AutoPrintShared
 Imports Microsoft.Win32
 Imports Xunit
 
-' One test a job of shared/DESIGN.md, through the module as the host starts it.
+' One test for each job of the module, through the module as the host starts it.
 Public Class JobTests
     Inherits ModuleCase
 
     <Fact>
-    Public Sub Job1_IdentityForTheEngine()
+    Public Sub IdentityForTheEngine()
         TheModule = CreateObject("CAutoPrint_NET.CAutoPrint")
         Assert.Equal("6", TheModule.Key)
         Assert.Equal("AutoPrint", TheModule.RegistryName)
@@ -19,7 +19,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job2_StartupWritesAddInIdAndReadsTheUsersWordOptions()
+    Public Sub StartupWritesAddInIdAndReadsTheUsersWordOptions()
         Dim word As New Microsoft.Office.Interop.Word.Application()
         word.Options.CheckSpellingAsYouType = True
         word.Options.CheckGrammarAsYouType = False
@@ -40,7 +40,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job3_ExplorerOpenRepairsTheWatchedFolderAndTurnsOffOutlooksAttachmentPrinting()
+    Public Sub ExplorerOpenRepairsTheWatchedFolderAndTurnsOffOutlooksAttachmentPrinting()
         WatchInbox()
         Registry.CurrentUser.CreateSubKey(PrintingKey).SetValue("Print Attachments", 1, RegistryValueKind.DWord)
         Start()
@@ -51,7 +51,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job3_ExplorerOpenWithNoFolderRegisteredSetsFolderCountZero()
+    Public Sub ExplorerOpenWithNoFolderRegisteredSetsFolderCountZero()
         Settings("FolderCount=2")
         Start()
         Assert.Empty(Engine.Subscribed)
@@ -59,7 +59,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job4_ArrivingMailIsPrintedThroughWordThenMarked()
+    Public Sub ArrivingMailIsPrintedThroughWordThenMarked()
         WatchInbox()
         Settings("PrintEmailWanted=1", "PrintSuccessCategory=Printed")
         Start()
@@ -73,7 +73,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job5_EachAttachmentIsPrintedByItsOwnRoute()
+    Public Sub EachAttachmentIsPrintedByItsOwnRoute()
         Settings("PrintAttachmentsWanted=1", "FilterAttachmentsText=*.*")
         Start()
         Arrive("types.eml")
@@ -91,7 +91,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job6_PrintRequestAnswersTrueOrFalseAfterTheRetry()
+    Public Sub PrintRequestAnswersTrueOrFalseAfterTheRetry()
         Start()
         Assert.Equal("True", TheModule.YSSendMessage("Print:" & Data("sample.pdf")))
         Assert.Equal(1, Printed("PrintHelperGnostice", "sample\.pdf"))
@@ -102,7 +102,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job7_ShutdownPutsOutlooksAttachmentPrintingBack()
+    Public Sub ShutdownPutsOutlooksAttachmentPrintingBack()
         Registry.CurrentUser.CreateSubKey(PrintingKey).SetValue("Print Attachments", 1, RegistryValueKind.DWord)
         Start()
         TheModule.YSShutdown()
@@ -111,7 +111,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job8_PageSetupSavesOnOkOnly()
+    Public Sub PageSetupSavesOnOkOnly()
         Dim file As String = SettingsFile("PageSettings - AutoPrintPDF.xml")
         Using Answer(DialogResult.Cancel)
             Assert.True(New CPrinterSettings().PageSetup("AutoPrintPDF"))
@@ -124,7 +124,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job9_PrinterSetupSavesOnOkAndReturnsTheGivenNameOnCancel()
+    Public Sub PrinterSetupSavesOnOkAndReturnsTheGivenNameOnCancel()
         Dim file As String = SettingsFile("PageSettings - Front Desk.xml")
         Using Answer(DialogResult.Cancel)
             Assert.Equal("Front Desk", New CPrinterSettings().PrinterSetup("Front Desk"))
@@ -137,7 +137,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job10_SavedPrintSettingsAreReadElseTheDefaultPrinter()
+    Public Sub SavedPrintSettingsAreReadElseTheDefaultPrinter()
         SettingsFile("EmailPageSettings.xml")
         Assert.Equal(New PrinterSettings().PrinterName, New CPrinterSettings().FetchPrinterSettings(True).PrinterName)
         SavePageSettings("EmailPageSettings.xml", 3)
@@ -147,7 +147,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job11_HtmlIsPrintedThroughWordWithTheSavedSettings()
+    Public Sub HtmlIsPrintedThroughWordWithTheSavedSettings()
         SavePageSettings("PageSettings.xml", 2)
         Dim page As String = Path.Combine(Spool, "menu.html")
         File.WriteAllText(page, "<html><body><p>Menu of the day</p></body></html>")
