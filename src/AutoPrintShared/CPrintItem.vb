@@ -108,7 +108,7 @@ Public Class CPrintItem
 
         'At this point we know if we need to capture the incoming stream (ProcessInfo.RDOMail) or not.
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         StoreDefaultPrinter()      'One of the first things we will do at printtime is store what the default printer is SO, we can reset it before we exit...
 
         Dim lc_where As Integer
@@ -184,7 +184,7 @@ Public Class CPrintItem
                     ProcessInfo.RDOMail.SaveAs(myDestFileName, Redemption.rdoSaveAsType.olHTML)
                     WriteToLog("PrintItem", "Warning: Failed to save in original format, downgrading to plain HTML")
                 End If
-                On Error GoTo L0
+                On Error GoTo ErrorHandler
 
                 lc_where = 125
                 mailboxOwnerName = FetchMailboxOwnerName(ProcessInfo.RDOMail)
@@ -508,7 +508,7 @@ Public Class CPrintItem
         ProcessInfo.success = printOutlookMessage
         Exit Function
 
-L0:     'Error
+ErrorHandler:     'Error
         Dim myErrString As String = Err.Description
 
         Dim tempPath As String = YSUtil_GetUserTempFolder(False)
@@ -575,7 +575,7 @@ L0:     'Error
     Private Function GetTheDefaultPrinter() As String
         'returns the name of the default printer.
         'This will return a string value if successful or empty string if not
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         Dim buffer As New Text.StringBuilder(256)
         Dim bufferCount As Integer = buffer.Capacity
@@ -584,13 +584,13 @@ L0:     'Error
         GetTheDefaultPrinter = buffer.ToString
         Exit Function
 
-L0:     'Error
+ErrorHandler:     'Error
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOKOnly, "AutoPrint.GetTheDefaultPrinter")
         Exit Function
     End Function
     Public Function RestoreDefaultPrinter() As Boolean
         'returns true if successful.  Return value can be checked for false
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         RestoreDefaultPrinter = False
         Dim currentPrinter As String = GetTheDefaultPrinter()
 
@@ -604,7 +604,7 @@ L0:     'Error
         End If
         Return True
 
-L0:     'error
+ErrorHandler:     'error
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOKOnly, "AutoPrint.PrintItem.RestoreDefaultPrinter")
     End Function
 
@@ -773,7 +773,7 @@ L0:     'error
     End Function
 
     Private Function CheckForExceptions(ByVal attachmentName As String, ByVal exceptionsList As String) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         CheckForExceptions = False
 
@@ -799,7 +799,7 @@ L0:     'error
 
         Exit Function
 
-L0:
+ErrorHandler:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrint.CheckforExceptions")
 
     End Function
@@ -850,7 +850,7 @@ L0:
 
     Private Function PrintPPT(ByVal powerpointPPTFileName As String) As Boolean
         Dim myLongFileName As String = String.Empty
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         Dim lc_where As Integer = 2
 
@@ -962,7 +962,7 @@ L0:
         WriteToLog("PrintItem", "Successfully submitted Power Point print job")
         Return True
 
-L0:     'Error
+ErrorHandler:     'Error
         YSUtil_MsgBox("Error occurred at line " & lc_where & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrint.PrintPPT")
         If powerpointDoc IsNot Nothing Then powerpointDoc.Close()
         If powerpointApp IsNot Nothing AndAlso powerpointApp.Presentations.Count = 0 Then powerpointApp.Quit()
@@ -976,7 +976,7 @@ L0:     'Error
         'We passed this a temp file and not the original file, as we will finally delete this temp file....
 
         Dim lc_where As Integer
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         PrintPDF = False
 
         'Will create a XML file and wait for task to be processed, to send error between processes in order to set retry
@@ -1130,7 +1130,7 @@ L0:     'Error
 
         Return True
 
-L0:     YSUtil_MsgBox("Error occurred at line " & lc_where & ". Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrint.PrintPDF")
+ErrorHandler:     YSUtil_MsgBox("Error occurred at line " & lc_where & ". Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrint.PrintPDF")
         Return False
 
     End Function
@@ -1189,7 +1189,7 @@ L0:     YSUtil_MsgBox("Error occurred at line " & lc_where & ". Reason: " & Err.
     End Function
 
     Private Function PrintDOC(ByVal strPath As String, ByVal email As Boolean, ByVal mailboxOwnerName As String) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim lc_where As Integer = 2
         Dim wrdDoc As Word.Document
         Dim wrdRange As Word.WdPrintOutRange = Word.WdPrintOutRange.wdPrintAllDocument
@@ -1251,7 +1251,7 @@ L0:     YSUtil_MsgBox("Error occurred at line " & lc_where & ". Reason: " & Err.
         CloseWord()    'Puts back the user's Word options
         Exit Function
 
-L0:     'Error
+ErrorHandler:     'Error
         YSUtil_MsgBox("Error occurred at line " & lc_where & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrint.PrintDOC")
         If wrdDoc IsNot Nothing Then wrdDoc.Close(False)
         If m_myWordApp IsNot Nothing Then CloseWord()    'Puts back the user's Word options
@@ -1347,7 +1347,7 @@ L0:     'Error
     End Function
 
     Private Sub RemoveEmailHeader(ByVal myWordDoc As Word.Document)
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         Dim i As Integer
 
@@ -1445,12 +1445,12 @@ L0:     'Error
 
         Exit Sub
 
-L0:     'error message
+ErrorHandler:     'error message
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrint.RemoveEmailHeader")
     End Sub
 
     Private Sub PrependAccountName(ByVal mailboxOwnerName As String, ByVal myWordDoc As Word.Document)
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         Dim lc_where As Integer = 2
         Dim myShape As Word.Shape
@@ -1525,11 +1525,11 @@ L0:     'error message
         End If
         Exit Sub
 
-L0:     'error
+ErrorHandler:     'error
         YSUtil_MsgBox("Error occurred at line " & lc_where & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrint.PrependAccountName")
     End Sub
     Private Function FetchMailboxOwnerName(ByVal myRDOMail As RDOMail) As String
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim lc_where As Integer = 4
         Dim myRDOAddressEntry As RDOAddressEntry
         Dim myRDOStore As RDOStore
@@ -1565,14 +1565,14 @@ L0:     'error
         myRDOMail = Nothing
         Exit Function
 
-L0:     'error
+ErrorHandler:     'error
         YSUtil_MsgBox("Error occurred at line " & lc_where & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrint.FetchMailboxOwnerName")
     End Function
 
     Private Function AddBasicPageNumbers(ByVal myWordDoc As Word.Document) As Boolean
         Dim lc_where As Integer
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         AddBasicPageNumbers = False
 
         Dim pageNumberPosition As String = GetSetting(YSUtil_GetAppTitle(), "AutoPrint", m_prefPageNumberPosition, "Bottom")
@@ -1610,7 +1610,7 @@ L0:     'error
         myHeadersFooters = Nothing
         myWordSection = Nothing
         Return True
-L0:
+ErrorHandler:
         YSUtil_MsgBox("Error occurred at line " & lc_where & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrint.AddBasicPageNumbers")
         Exit Function
 
@@ -1629,7 +1629,7 @@ L0:
         Dim xlNormal As Integer = 2
         Dim lc_where As Integer
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         PrintXLS = False
         WriteToLog("PrintXLS", "Preparing to print " & strPath)
@@ -1685,7 +1685,7 @@ L0:
         excelApp = Nothing
         Exit Function
 
-L0:     'Error
+ErrorHandler:     'Error
         YSUtil_MsgBox("Error occurred at line " & lc_where & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrint.PrintXLS")
         If xlBook IsNot Nothing Then xlBook.Close(False)
         If excelApp IsNot Nothing AndAlso excelApp.Workbooks.Count = 0 Then excelApp.Quit()
@@ -1693,7 +1693,7 @@ L0:     'Error
     End Function
 
     Public Function PrintHTML(ByVal strPath As String) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         Dim lc_where As Integer
         PrintHTML = False
@@ -1788,13 +1788,13 @@ L0:     'Error
         End If
 
         Exit Function
-L0:     'Error
+ErrorHandler:     'Error
         YSUtil_MsgBox("Error occurred at line " & lc_where & ". Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrint.PrintHTML")
 
     End Function
 
     Private Function SaveDOCAsPDF(ByVal wordApp As Word.Application, ByVal wordDocFileName As String) As String
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         SaveDOCAsPDF = ""
         Dim wordDoc As Word.Document
@@ -1818,7 +1818,7 @@ L0:     'Error
             Dim inlineShape As Word.InlineShape
             For inlineIndex = 1 To inlineCount
                 Err.Clear()
-                On Error GoTo L0
+                On Error GoTo ErrorHandler
 
                 inlineShape = wordDoc.InlineShapes.Item(inlineIndex)
                 Dim imageWidth As Single
@@ -1831,7 +1831,7 @@ L0:     'Error
 
                 inlineShape = Nothing
                 Err.Clear()
-                On Error GoTo L0
+                On Error GoTo ErrorHandler
             Next
 
             Dim tables As Word.Tables = wordDoc.Tables
@@ -1868,7 +1868,7 @@ L0:     'Error
                     End If
 
                     Err.Clear()
-                    On Error GoTo L0
+                    On Error GoTo ErrorHandler
 
                 Next   'Loop back again and test the next table.
             End If
@@ -1888,12 +1888,12 @@ L0:     'Error
 
         Exit Function
 
-L0:     'Error
+ErrorHandler:     'Error
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrint.SaveDOCAsPDF")
     End Function
 
     Public Function PrintImage(ByRef strPath As String) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         Dim lc_where As Integer
         Dim PrintHelperRunning As String = GetSetting(YSUtil_GetAppTitle(), "AutoPrint", "PrintStyle", "BuiltIn")
@@ -1960,13 +1960,13 @@ L0:     'Error
         WriteToLog("PrintItem", "Successfully submitted image print job")
         Return True
 
-L0:     'Error
+ErrorHandler:     'Error
         YSUtil_MsgBox("Error occurred printing image at line " & lc_where & "; Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrint.PrintImage")
     End Function
 
     Public Function PrintZip(ByVal strPath As String, ByVal printEverything As Boolean) As Boolean
         Dim printed As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         PrintZip = False
 
         Dim zipFileName As String
@@ -2143,7 +2143,7 @@ L0:     'Error
 
         Return printed
 
-L0:     'Error
+ErrorHandler:     'Error
         YSUtil_MsgBox("Error occurred at line: " & lc_where & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrint.PrintZip")
         If zip IsNot Nothing Then zip.Close()
     End Function
@@ -2160,7 +2160,7 @@ L0:     'Error
         Dim myBodyFormat As String
         Dim printOutlookMessage As Boolean
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         Dim lc_where As Integer
         lc_where = 1
@@ -2216,7 +2216,7 @@ L0:     'Error
                     myRDOEmail.SaveAs(myDestFileName, Redemption.rdoSaveAsType.olHTML)
                     WriteToLog("PrintItem", "Warning: Failed to save in original format, downgrading to plain HTML")
                 End If
-                On Error GoTo L0
+                On Error GoTo ErrorHandler
 
                 lc_where = 125
                 mailboxOwnerName = FetchMailboxOwnerName(myRDOEmail)
@@ -2479,7 +2479,7 @@ L0:     'Error
         PrintItemAttachment = printOutlookMessage
         Exit Function
 
-L0:     'Error
+ErrorHandler:     'Error
         Dim myErrString As String = Err.Description
 
         Dim tempPath As String = YSUtil_GetUserTempFolder(False)
@@ -2520,7 +2520,7 @@ L0:     'Error
     End Function
 
     Private Function CheckEmailFilters(ByVal safeItem As Object) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim FilterSender As Boolean
         Dim FilterSubject As Boolean
         Dim FilterSenderAddress As Boolean
@@ -2658,12 +2658,12 @@ L0:     'Error
         CheckEmailFilters = PrintEmail
         WriteToLog("CheckEmailFilters", "PassedEmailFilters: " & CStr(PrintEmail))
         Exit Function
-L0:     'Error
+ErrorHandler:     'Error
         YSUtil_MsgBox("Error occurred at line " & lc_where & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrint.CPrintItem.CheckEmailFilters")
     End Function
 
     Private Function GetRecipientSMTPAddress(ByRef safeRecip As Redemption.SafeRecipient) As String
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         Dim RecipientSMTPAddress As String = ""
         Dim myAddrEntry As AddressEntry = safeRecip.AddressEntry
@@ -2679,12 +2679,12 @@ L0:     'Error
         End If
         myAddrEntry = Nothing
         Return RecipientSMTPAddress
-L0:     'Error
+ErrorHandler:     'Error
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrint.GetRecipientSMTPAddress")
     End Function
 
     Private Function FetchSenderSMTPAddress(ByVal safeItem As Object) As String
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim SenderSMTPAddress As String = ""
         If safeItem.Sender IsNot Nothing Then
             SenderSMTPAddress = safeItem.Sender.SMTPAddress
@@ -2700,7 +2700,7 @@ L0:     'Error
         WriteToLog("FetchSenderSMTPAddress", "Sender's SMTP Address: " & SenderSMTPAddress)
         Exit Function
 
-L0:     'Error
+ErrorHandler:     'Error
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrint.FetchSenderSMTPAddress")
     End Function
 
