@@ -134,7 +134,7 @@ Public Class CAutoPrint
         workerThread.Start()
         Exit Function
 ErrorHandler:
-        CYSUtil.YSUtil_MsgBox("Error occurred at line " & lineNumber & ".  Reason: " & Err.Description, 0, "AutoPrint.Startup")
+        CYSUtil.YSUtil_MsgBox("Error occurred at line " & lineNumber & ".  Reason: " & Err.Description, vbOKOnly, "AutoPrint.Startup")
         Err.Clear()
         Exit Function
     End Function
@@ -532,7 +532,7 @@ ErrorHandler:
 errHandler:
         GlobalShared.m_engine.YSSendMessageToModule("EngineQueue", "AutoPrint; Status:Error; " & itemGuid.ToString & "; Error " & Err.Description)
         GlobalShared.m_engine.YSSendMessageToModule("EngineQueue", "AutoPrint; Status:Ready")
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, 0, "AutoPrint.YSItemEvent")
+        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOKOnly, "AutoPrint.YSItemEvent")
         CYSUtil.YSUtil_DestroyComObject(item)
         Exit Function
     End Function
@@ -631,7 +631,7 @@ errHandler:
         Exit Sub
 errHandler:
         ' Erl reports the numeric labels 5, 10, 20 or 21 in this handler.
-        CYSUtil.YSUtil_MsgBox("Error occurred at line " & Erl() & ".  Reason: " & Err.Description, 0, "AutoPrint.DocumentComplete")
+        CYSUtil.YSUtil_MsgBox("Error occurred at line " & Erl() & ".  Reason: " & Err.Description, vbOKOnly, "AutoPrint.DocumentComplete")
     End Sub
 
     ''' <summary>
@@ -860,7 +860,7 @@ errHandler:
                 Err.Clear()
 
                 If theRDOMail Is Nothing Then
-                    CYSUtil.YSUtil_MsgBox("Error occurred: Failed to obtain item.", 0, "")
+                    CYSUtil.YSUtil_MsgBox("Error occurred: Failed to obtain item.", vbOKOnly, "")
                     Exit Function
                 End If
                 WriteToLog("FetchRDOMail", "Redo Number of RDO attachments: " & theRDOMail.Attachments.Count)
@@ -873,7 +873,7 @@ errHandler:
 
         Exit Function
 ErrorHandler:
-        CYSUtil.YSUtil_MsgBox("Error occurred at line " & lineNumber & " Reason: " & Err.Description, 0, "AutoPrint.FetchRDOMail")
+        CYSUtil.YSUtil_MsgBox("Error occurred at line " & lineNumber & " Reason: " & Err.Description, vbOKOnly, "AutoPrint.FetchRDOMail")
 
     End Function
     Private Function FindInDrafts(ByRef myRDOSession As Redemption.RDOSession, ByRef subjectToLookFor As String) As Redemption.RDOMail

@@ -2614,7 +2614,7 @@ ErrorHandler:     'Error
                     For i_Recips = 1 To myRecipientCount
                         lc_where = 122
                         item = safeItem.Recipients.item(i_Recips)
-                        If item.Type = 1 Then
+                        If item.Type = MAPI_TO Then
                             lc_where = 123
                             item = safeItem.Recipients.item(i_Recips)
 
